@@ -37,7 +37,7 @@ Public Class Folder
 
             Dim u As New Utilities
             ' Both sides get a trailing backslash and are lowercased, so C:\Dav and c:\dav\ match.
-            Dim isMainProjectFolder As Boolean = (u.EndsWith(directoryInfo.FullName, "\").ToLower = u.EndsWith(Common.DAVFilePath(DORLEMEX), "\").ToLower)
+            Dim isMainProjectFolder As Boolean = (u.EndsWith(directoryInfo.FullName, IO.Path.DirectorySeparatorChar).ToLower = u.EndsWith(IO.Path.GetFullPath(Common.DAVFilePath(DORLEMEX)), IO.Path.DirectorySeparatorChar).ToLower)
 
             For Each fsi As FileSystemInfo In directoryInfo.GetFileSystemInfos()
 

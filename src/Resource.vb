@@ -187,7 +187,7 @@ Public Class Resource
             Return New Response.ConflictResponse()
         End If
 
-        Dim fullPath As String = Path.Combine(parentFolder.GetFullPath, destName)
+        Dim fullPath As String = IO.Path.Combine(parentFolder.GetFullPath, destName)
         Dim modPath As String = fullPath.ToLower
         writeMessage("Resource MoveTo fullPath: " + modPath, LogLevel.Debug)
         If pathIsAllowed(modPath, DORLEMEX) = False Then
@@ -223,7 +223,7 @@ Public Class Resource
             Return New Response.ConflictResponse()
         End If
 
-        Dim fullPath As String = Path.Combine(parentFolder.GetFullPath(), destName)
+        Dim fullPath As String = IO.Path.Combine(parentFolder.GetFullPath(), destName)
         Dim modPath As String = fullPath.ToLower
         If pathIsAllowed(modPath, DORLEMEX) = False Then
             writeMessage("Resource CopyTo return NotAllowedResponse", LogLevel.Debug)

@@ -89,8 +89,8 @@ Public Class WDEngine
     Private Function isWithinBase(ByVal basePath As String, ByVal candidate As String) As Boolean
         Try
             If String.IsNullOrEmpty(basePath) Then basePath = "."
-            Dim root As String = IO.Path.GetFullPath(basePath).TrimEnd("\"c) & "\"
-            Dim target As String = IO.Path.GetFullPath(candidate).TrimEnd("\"c) & "\"
+            Dim root As String = IO.Path.GetFullPath(basePath).TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
+            Dim target As String = IO.Path.GetFullPath(candidate).TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
             Return target.StartsWith(root, StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception
             Return False
