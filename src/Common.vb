@@ -179,7 +179,7 @@ Public Module Common
         Try
             ' Trailing backslashes are trimmed so a configured folder compares the same with or
             ' without one. A folder that cannot be resolved matches nothing.
-            basePath = IO.Path.GetFullPath(folderPath).TrimEnd("\"c).ToLower()
+            basePath = IO.Path.GetFullPath(folderPath).TrimEnd(IO.Path.DirectorySeparatorChar).ToLower()
         Catch ex As Exception
             Return False
         End Try
@@ -187,7 +187,7 @@ Public Module Common
         ' The added "\" makes a sibling with the same prefix fail, so "c:\dav\active2\x" is not
         ' treated as under "c:\dav\active". An exact match is accepted so the folder itself
         ' passes.
-        Return fullPath = basePath OrElse fullPath.StartsWith(basePath & "\", StringComparison.Ordinal)
+        Return fullPath = basePath OrElse fullPath.StartsWith(basePath & IO.Path.DirectorySeparatorChar, StringComparison.Ordinal)
     End Function
 
     Public Function isOpenCompany(companyKey As Long) As Boolean

@@ -427,12 +427,12 @@ Public Class Folder
     ''' </summary>
     Private Function copyOntoSelf(src As String, dest As String) As Boolean
         Dim isSelf As Boolean = True
-        If dest.ToLower.StartsWith(src.ToLower & "\") = False Then
+        If dest.ToLower.StartsWith(src.ToLower & IO.Path.DirectorySeparatorChar) = False Then
             isSelf = False
         Else
             'Get last folder names from the two paths, compare them
-            Dim srcArray() As String = src.Split("\")
-            Dim destArray() As String = dest.Split("\")
+            Dim srcArray() As String = src.Split(IO.Path.DirectorySeparatorChar)
+            Dim destArray() As String = dest.Split(IO.Path.DirectorySeparatorChar)
             Dim i As Integer = srcArray.Length - 1
             Dim element As String
             Dim srcLastFolder As String = ""

@@ -115,7 +115,7 @@ Public Class WDEngine
         Try
             fullPath = fullPath.Replace("\\\", "\")
             fullPath = fullPath.Replace("\\", "\")
-            fullPath = fullPath.Replace("/", "\")
+            fullPath = IO.Path.GetFullPath(fullPath)
             If Not _hierarchyItemList.Contains(fullPath) Then
                 _hierarchyItemList.Add(fullPath, New HierarchyListItem(type, exists))
             End If
