@@ -414,10 +414,10 @@ Public Class Folder
     ''' and fails, and "a\b" has parent C:\p\a and fails.
     ''' </summary>
     Private Function isChildName(name As String) As Boolean
-        Dim basePath As String = IO.Path.GetFullPath(Me.fileSystemInfo.FullName).TrimEnd("\"c)
+        Dim basePath As String = IO.Path.GetFullPath(Me.fileSystemInfo.FullName).TrimEnd(IO.Path.DirectorySeparatorChar)
         Dim childPath As String = IO.Path.GetFullPath(IO.Path.Combine(basePath & "\", name))
         Dim parentPath As String = IO.Path.GetDirectoryName(childPath)
-        Return parentPath IsNot Nothing AndAlso String.Equals(parentPath.TrimEnd("\"c), basePath, StringComparison.OrdinalIgnoreCase)
+        Return parentPath IsNot Nothing AndAlso String.Equals(parentPath.TrimEnd(IO.Path.DirectorySeparatorChar), basePath, StringComparison.OrdinalIgnoreCase)
     End Function
 
     ''' <summary>

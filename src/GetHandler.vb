@@ -44,7 +44,7 @@ Public Class GetHandler
                         gb.UnlockBundle("YOUR_CHILKAT_UNLOCK_CODE")
                         zip.TempDir = tempPath
                         'for each call create new temp folder
-                        Dim newTempPath = u.EndsWith(tempPath, "\") & u.cGUID(System.Guid.NewGuid)
+                        Dim newTempPath = u.EndsWith(tempPath, "\") & u.cGUID(System.Guid.NewGuid).ToString
 
                         'create new temp folder for each call
                         If Directory.Exists(newTempPath) = False Then Directory.CreateDirectory(newTempPath)

@@ -170,7 +170,7 @@ Public Class ProppatchHandler
                                         Dim attachmentFiles() As String = Directory.GetFiles(attachmentFilePaths(x))
                                         For y As Integer = 0 To attachmentFiles.Length - 1
                                             Dim fullPath As String = u.OverrideBlank(attachmentFiles(y))
-                                            Dim lastSlashIndex As Integer = fullPath.LastIndexOf("\")
+                                            Dim lastSlashIndex As Integer = fullPath.LastIndexOf(IO.Path.DirectorySeparatorChar)
                                             Dim displayName As String
                                             If lastSlashIndex >= 0 And lastSlashIndex + 1 < fullPath.Length Then
                                                 displayName = fullPath.Substring(lastSlashIndex + 1)
@@ -180,7 +180,7 @@ Public Class ProppatchHandler
                                             If rtnString.Length > 0 Then
                                                 rtnString &= "*"
                                             End If
-                                            rtnString &= u.OverrideBlank(attachmentFilePaths(x)).Replace(u.EndsWith(attachmentPath, "\"), "") & "|" & displayName
+                                            rtnString &= u.OverrideBlank(attachmentFilePaths(x)).Replace(u.EndsWith(attachmentPath, IO.Path.DirectorySeparatorChar), "") & "|" & displayName
                                         Next
                                     Next
                                     writeMessage("AttachmentList rtnString: " & rtnString, LogLevel.Debug)
@@ -220,6 +220,8 @@ Public Class ProppatchHandler
                                 End If
                             End If
 
+                        Case Else
+                            process = True
                     End Select
 
                 Next

@@ -493,7 +493,7 @@ Public Class Resource
         End If
 
         Dim _fi As New FileInfo(actualPath)
-        Dim _ext As String = _fi.Extension
+        Dim _ext As String = fileSystemInfo.Extension
         If restrictedList.Length > 0 Then
             Dim ar() As String = Split(restrictedList, "|")
             Dim s As String
