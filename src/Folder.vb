@@ -119,14 +119,14 @@ Public Class Folder
         ' reviewsPath hold archive, attachments and reviews. The comparison is lowercase on both
         ' sides.
         If Common.pathIsAllowed(path, DORLEMEX) = False Then
-            Dim newFolderPath As String = u.EndsWith(path, "\") & name
+            Dim newFolderPath As String = u.EndsWith(path, IO.Path.DirectorySeparatorChar) & name
             newFolderPath = newFolderPath.ToLower
             writeMessage("CreateFolder newFolderPath: " & newFolderPath, LogLevel.Debug)
 
-            Dim archivePath As String = u.OverrideBlank(u.EndsWith(Common.DAVFilePath(DORLEMEX), "\") & Common.ACTIVE_FOLDER).ToLower
-            Dim mainArchivePath As String = u.OverrideBlank(u.EndsWith(Common.DAVFilePath(DORLEMEX), "\") & "archive").ToLower
-            Dim attachmentsPath As String = u.OverrideBlank(u.EndsWith(Common.DAVFilePath(DORLEMEX), "\") & "attachments").ToLower
-            Dim reviewsPath As String = u.OverrideBlank(u.EndsWith(Common.DAVFilePath(DORLEMEX), "\") & "reviews").ToLower
+            Dim archivePath As String = u.OverrideBlank(u.EndsWith(IO.Path.GetFullPath(Common.DAVFilePath(DORLEMEX)), IO.Path.DirectorySeparatorChar) & Common.ACTIVE_FOLDER).ToLower
+            Dim mainArchivePath As String = u.OverrideBlank(u.EndsWith(IO.Path.GetFullPath(Common.DAVFilePath(DORLEMEX)), IO.Path.DirectorySeparatorChar) & "archive").ToLower
+            Dim attachmentsPath As String = u.OverrideBlank(u.EndsWith(IO.Path.GetFullPath(Common.DAVFilePath(DORLEMEX)), IO.Path.DirectorySeparatorChar) & "attachments").ToLower
+            Dim reviewsPath As String = u.OverrideBlank(u.EndsWith(IO.Path.GetFullPath(Common.DAVFilePath(DORLEMEX)), IO.Path.DirectorySeparatorChar) & "reviews").ToLower
             If newFolderPath = archivePath Or newFolderPath = mainArchivePath Or newFolderPath = attachmentsPath Or newFolderPath = reviewsPath Then
                 writeMessage("OK to create the folder: " & newFolderPath, LogLevel.Debug)
             Else
