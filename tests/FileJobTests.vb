@@ -215,4 +215,21 @@ Public Class FileJobTests
         server.Send("PROPPATCH", url, {alice}, setBody.Replace("D:set", "D:remove").Replace(">red<", "><"))
         Assert.DoesNotContain(">red<", server.Send("PROPFIND", url, {alice, "Depth: 0"}).Body)
     End Sub
+
+    <Fact>
+    Public Sub CompanyFolderAndSubFolderPathSettingsServeTheSameJobs()
+        Dim settings As New Dictionary(Of String, String) From {{"UseCompanyKey", "true"}, {"SubFolderPath", "webdav"}, {"NoTempFile", "true"}, {"DORLEMEXUrl", "http://127.0.0.1:8051/"}}
+        Using other As New Server(8050, "/tmp/obtavia-settings", settings, servicePort:=8051)
+            PutFile(other, "1/active/C1/P100/docs/r.txt", "company one")
+            Dim root As String = other.Send("PROPFIND", "/webdav/", {alice, "Depth: 1"}).Body
+            Assert.Contains("<D:href>/webdav/active/</D:href>", root)
+            Assert.Contains("<D:ServerVersion>Not applicable</D:ServerVersion>", root)
+            Assert.Contains("/webdav/active/C1/P100/docs/", other.Send("PROPFIND", "/webdav/active/C1/P100/", {alice, "Depth: 1"}).Body)
+            Assert.Equal("company one", other.Send("GET", "/webdav/active/C1/P100/docs/r.txt", {alice}).Body)
+            ' Without the temp file an upload resumes: each part names the bytes received so far (acl).
+            Assert.Equal(308, other.Send("PUT", "/webdav/active/C1/P100/docs/two.txt?acl=5", {alice, "Content-Range: bytes 0-4/10"}, "01234").Status)
+            Assert.Equal(200, other.Send("PUT", "/webdav/active/C1/P100/docs/two.txt?acl=10", {alice, "Content-Range: bytes 5-9/10"}, "56789").Status)
+            Assert.Equal("0123456789", File.ReadAllText(DavPath(other, "1/active/C1/P100/docs/two.txt")))
+        End Using
+    End Sub
 End Class
