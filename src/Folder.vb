@@ -287,18 +287,15 @@ Public Class Folder
         If copyResult.IsSuccess Then
             di = TryCast(fileSystemInfo, IO.DirectoryInfo)
             Dim to_di As New IO.DirectoryInfo(destFileName)
+            ' The records are copied first: moving the source deletes it, and its records with it.
+            updateSecurityPath(GetFullPath(), destFileName, True)
             result.AddResponses(MoveFoldersStructure(di, to_di))
         End If
 
-        ' Entries exist only for failures. Security records move only if the multistatus still
-        ' reports success.
+        ' Entries exist only for failures.
         If result.Responses.Length > 0 Then
-            'update path in security table
-            If result.IsSuccess Then updateSecurityPath(GetFullPath(), f.GetFullPath(), False)
             Return result
         Else
-            'update path in security table
-            If copyResult.IsSuccess Then updateSecurityPath(GetFullPath(), f.GetFullPath(), False)
             ' Nothing failed, so copyResult is either Created or NoContent.
             Return copyResult
         End If
@@ -401,7 +398,7 @@ Public Class Folder
         ' isCopy True keeps the original records. They are written only when every item succeeded.
         If result.IsSuccess Then
             'update path in security table and check Projects path is the same if different not call just update debug file
-            updateSecurityPath(GetFullPath(), f.GetFullPath(), True)
+            updateSecurityPath(GetFullPath(), destFileName, True)
         End If
 
         writeMessage("End copyTo", LogLevel.Debug)
@@ -477,7 +474,7 @@ Public Class Folder
             Dim ppNew As ProjectPath = DORLEMEX.getProjectPath(newPath.Replace("\", "/"))
             If ppOriginal.projectNumber.ToLower = ppNew.projectNumber.ToLower Then
                 writeMessage("About to call updateSecurityPath", LogLevel.Debug)
-                DORLEMEX.sec.updatePath(ppOriginal.projectNumber, ppOriginal.path, ppNew.path, isCopy)
+                DORLEMEX.updateSecurityPath(ppOriginal.projectNumber, ppOriginal.path, ppNew.path, isCopy)
             Else
                 writeMessage("Projects are different, will not call updateSecurityPath", LogLevel.Debug)
             End If

@@ -21,6 +21,7 @@ Public Class Utilities
         If blank IsNot Nothing AndAlso value.ToString() = blank.ToString() Then Return defaultValue
         If defaultValue Is Nothing Then Return value
         Try
+            If TypeOf defaultValue Is String Then Return value.ToString()
             Return CompilerServices.Conversions.ChangeType(value, defaultValue.GetType())
         Catch ex As Exception
             Return defaultValue

@@ -232,4 +232,16 @@ Public Class FileJobTests
             Assert.Equal("0123456789", File.ReadAllText(DavPath(other, "1/active/C1/P100/docs/two.txt")))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PathRulesKeepRequestsInsideTheirFolders()
+        Dim admin As String = Ticket("T-admin")
+        Assert.Equal(404, server.Send("GET", "/active/%2E%2E/%2E%2E/%2E%2E/logs/dav.log", {admin}).Status)
+        Directory.CreateDirectory(DavPath(server, "active2"))
+        Assert.Equal(405, server.Send("PUT", "/active2/f.txt", {admin}, "x").Status)
+        Assert.Equal("", File.ReadAllText(DavPath(server, "active2/f.txt")))
+        PutFile(server, "active/loose.txt")
+        Assert.Equal(405, server.Send("DELETE", "/active/loose.txt", {admin}).Status)
+        Assert.True(File.Exists(DavPath(server, "active/loose.txt")))
+    End Sub
 End Class
