@@ -68,6 +68,9 @@ Public Class WebModeTests
         Assert.Contains("LOG user " & key & " 1", log)
         Assert.Contains("LOG response " & key & " 201", log)
         Assert.DoesNotContain("GET /active/C1/P100/docs/readme.txt", log)
+        Using r As New StreamReader(New FileStream(Path.Combine(server.DataDir, "logs", "dav.log"), FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            Assert.Contains("Request HTTP Method: MKCOL; File Path: /active/C1/P100/" & name, r.ReadToEnd())
+        End Using
     End Sub
 
     <Fact>
