@@ -44,11 +44,8 @@ Public Class DAL
     End Sub
 
     Public Sub AddParameter(name As String, type As SqlDbType, value As Object)
-        Dim p As DbParameter = factory.CreateParameter()
-        p.ParameterName = name
-        p.DbType = toDbType(type)
-        p.Value = IIf(value Is Nothing, DBNull.Value, value)
-        parameters.Add(p)
+        AddParameter(name, value)
+        parameters(parameters.Count - 1).DbType = toDbType(type)
     End Sub
 
     Public Function ExecNonQuery(proc As String) As Integer
