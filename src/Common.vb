@@ -306,7 +306,7 @@ Public Module Common
                 newParts = items.ToArray(GetType(String))
                 p = Join(newParts, delimiter)
                 If addbackDave Then
-                    p = U.EndsWith(defaultPath, "\") & p
+                    p = U.EndsWith(defaultPath, IO.Path.DirectorySeparatorChar) & p
                 End If
                 Return U.OverrideBlank(p)
             Catch ex As Exception

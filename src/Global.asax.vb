@@ -6,9 +6,9 @@ Public Class Global_asax
 
     Sub Application_Start(ByVal sender As Object, ByVal e As EventArgs)
         Dim utils As New Utilities
-        ' The log folder is the text before the last backslash, so "logs\dav.log" gives "logs";
-        ' with no backslash the index is -1 and no folder is checked.
-        Dim index As Integer = logFilePath.LastIndexOf("\")
+        ' The log folder is the text before the last path separator, so "logs\dav.log" gives "logs";
+        ' with no separator the index is -1 and no folder is checked.
+        Dim index As Integer = logFilePath.LastIndexOf(IO.Path.DirectorySeparatorChar)
         If (index >= 0 And index < logFilePath.Length) Then
             Dim logFolder As String = logFilePath.Substring(0, index)
             utils.FolderExists(logFolder, True)

@@ -488,7 +488,7 @@ Public MustInherit Class HierarchyItem
 #End Region
 
     Friend Function GetFullPath() As String
-        Return fileSystemInfo.FullName.TrimEnd("\"c)
+        Return fileSystemInfo.FullName.TrimEnd(IO.Path.DirectorySeparatorChar)
     End Function
 
     ''' <summary>

@@ -13,6 +13,11 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub StartMakesTheLogFileFolder()
+        Assert.True(File.Exists(Path.Combine(server.DataDir, "applogs", "dav.log")))
+    End Sub
+
+    <Fact>
     Public Sub OptionsAndCrossDomainNeedNoLogin()
         Dim options = server.Send("OPTIONS", "/")
         Assert.Equal(200, options.Status)

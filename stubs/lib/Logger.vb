@@ -27,8 +27,6 @@ Namespace Global.ITHit.WebDAV.Logger
             If String.IsNullOrEmpty(file) OrElse FileLogger.Level = LogLevel.Off OrElse level = LogLevel.Off OrElse level < FileLogger.Level Then Return
             SyncLock gate
                 Try
-                    Dim dir As String = Path.GetDirectoryName(Path.GetFullPath(file))
-                    If Not String.IsNullOrEmpty(dir) AndAlso Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
                     Dim fi As New FileInfo(file)
                     If fi.Exists AndAlso fi.Length > MaxSize Then Roll(file)
                     IO.File.AppendAllText(file, level.ToString().ToUpperInvariant() & " " & text & Environment.NewLine, Encoding.UTF8)
