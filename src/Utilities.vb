@@ -111,7 +111,7 @@ Public Class Utilities
     End Function
 
     Public Function ByteString(value As String) As Byte()
-        Return Encoding.UTF8.GetBytes(value)
+        Return Encoding.GetEncoding(1252).GetBytes(value)
     End Function
 
     Public Function FolderSize(path As String) As Long
