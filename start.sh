@@ -21,7 +21,7 @@ if [ "$SERVICE_PORT" != 0 ] && { [ ! -f "$service_exe" ] || [ -n "$(find "$here/
   dotnet build "$here/stubs/DorlemexService/DorlemexService.vbproj" -nologo -v q
 fi
 
-mkdir -p "$DATA_DIR"/{dav/active,dav/archive,attach/attachments,review/reviews,temp,logs,streams}
+mkdir -p "$DATA_DIR"/{dav/active,dav/archive,attach/attachments,review/reviews,temp,logs}
 run=$(mktemp -d)
 pids=()
 stop() { trap - INT TERM EXIT; kill "${pids[@]}" 2>/dev/null || true; wait 2>/dev/null || true; rm -rf "$run"; }

@@ -333,10 +333,12 @@ Public Class Resource
                     Dim actualFilePath As String = fileSystemInfo.FullName
                     writeMessage("actualFilePath: " + actualFilePath, LogLevel.Debug)
                     If tempUploadName <> actualFilePath Then
-                        ' rename the file
+                        ' Copy over the file, then drop the temp file: Mono's File.Replace is a rename that loses
+                        ' the replaced file's streams (locks, properties), which ReplaceFile keeps on NTFS.
                         Try
                             writeMessage("Renaming temp file: " + tempUploadName + " to " + actualFilePath, LogLevel.Debug)
-                            System.IO.File.Replace(tempUploadName, actualFilePath, Nothing, True)
+                            System.IO.File.Copy(tempUploadName, actualFilePath, True)
+                            System.IO.File.Delete(tempUploadName)
                         Catch ex As Exception
                             writeMessage("Error renaming temp file: " + tempUploadName + " to " + actualFilePath + ". Message: " + ex.Message, LogLevel.Debug)
 
