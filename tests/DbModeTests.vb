@@ -23,7 +23,7 @@ Public Class DbFixture
         For Each table In {"WebDavSecurity", "Attachments", "WebDavLog"}
             Sql("DELETE FROM " & table & " WHERE CompanyKey = @p0", CompanyKey)
         Next
-        Sql("INSERT INTO Users (UserID, Password, UserKey, CompanyKey, OwnerCompanyKey) VALUES (@p0, @p1, @p2, @p3, @p3)", UserID, Encrypt(Password), UserKey, CompanyKey)
+        Sql("INSERT INTO Users (UserID, Password, UserKey, CompanyKey) VALUES (@p0, @p1, @p2, @p3)", UserID, Encrypt(Password), UserKey, CompanyKey)
         ' The project root may only be viewed; docs and below carry every right but the last row.
         For Each row In {New Object() {"", 0}, New Object() {"docs", 1}, New Object() {"docs/rows", 1}, New Object() {"docs/rows/deep", 0}}
             Sql("INSERT INTO WebDavSecurity (CompanyKey, UserKey, ProjectNumber, Path, ViewFolder, AddFolder, AddFile, UpdateFile, DeleteFile, DeleteFolder, RenameMoveFolder, RenameMoveFile) " &

@@ -154,7 +154,7 @@ Public Class FileJobTests
     Public Sub CopyFilesAndFoldersDeepShallowAndOntoItself()
         Dim dir As String = folder("cp")
         PutFile(server, "active/C1/P100/cp/sub/d.txt")
-        Dim dest = Function(p As String) "Destination: http://127.0.0.1:8080" & project & p
+        Dim dest = Function(p As String) "Destination: http://127.0.0.1:" & server.Port & project & p
         Assert.Equal(201, server.Send("COPY", project & "cp/a.txt", {alice, dest("cp/b.txt")}).Status)
         Assert.Equal("hello", File.ReadAllText(Path.Combine(dir, "b.txt")))
         Assert.Equal(412, server.Send("COPY", project & "cp/a.txt", {alice, dest("cp/b.txt"), "Overwrite: F"}).Status)
@@ -163,15 +163,16 @@ Public Class FileJobTests
         server.Send("COPY", project & "cp", {alice, dest("cpflat"), "Depth: 0"})
         Assert.True(File.Exists(DavPath(server, "active/C1/P100/cpflat/a.txt")))
         Assert.False(Directory.Exists(DavPath(server, "active/C1/P100/cpflat/sub")))
-        server.Send("COPY", project & "cp/sub", {alice, dest("cp/sub/sub")})
+        server.Send("COPY", project & "cp/sub/", {alice, dest("cp/sub/sub")})
         Assert.True(File.Exists(Path.Combine(dir, "sub", "sub", "d.txt")))
+        Assert.False(Directory.Exists(Path.Combine(dir, "sub", "sub", "sub")))
         Assert.Equal(403, server.Send("COPY", project & "cp/a.txt", {Ticket("T-bob"), dest("cp/c.txt")}).Status)
     End Sub
 
     <Fact>
     Public Sub MoveRenamesAndMergesFolders()
         Dim dir As String = folder("mv")
-        Dim dest = Function(p As String) "Destination: http://127.0.0.1:8080" & project & p
+        Dim dest = Function(p As String) "Destination: http://127.0.0.1:" & server.Port & project & p
         Assert.Equal(201, server.Send("MOVE", project & "mv/a.txt", {alice, dest("mv/renamed.txt")}).Status)
         Assert.True(File.Exists(Path.Combine(dir, "renamed.txt")))
         Assert.Equal(403, server.Send("MOVE", project & "mv/renamed.txt", {Ticket("T-bob"), dest("mv/bob.txt")}).Status)
@@ -201,35 +202,52 @@ Public Class FileJobTests
         Assert.Equal(200, server.Send("PUT", url, {alice}, "free").Status)
         Assert.Equal(201, server.Send("LOCK", project & "lk/null.txt", {alice}, lockBody).Status)
         Assert.Equal(0, New FileInfo(Path.Combine(dir, "null.txt")).Length)
+        ' The lock goes with a deleted file: a new file of that name is free.
+        Dim relock As String = server.Send("LOCK", url, {alice}, lockBody).Headers("Lock-Token")
+        Assert.Equal(204, server.Send("DELETE", url, {alice, "If: (" & relock & ")"}).Status)
+        Assert.Equal(201, server.Send("PUT", url, {alice}, "new").Status)
     End Sub
 
     <Fact>
     Public Sub CustomPropertiesAreSetSeenAndRemoved()
         folder("props")
-        Dim url As String = project & "props/a.txt"
+        Dim url As String = project & "props/a.txt", moved As String = project & "props/b.txt"
         Dim setBody As String = "<?xml version=""1.0""?><D:propertyupdate xmlns:D=""DAV:"" xmlns:Z=""urn:z""><D:set><D:prop><Z:color>red</Z:color></D:prop></D:set></D:propertyupdate>"
         Assert.Equal(207, server.Send("PROPPATCH", url, {alice}, setBody).Status)
         Assert.Contains(">red</color>", server.Send("PROPFIND", url, {alice, "Depth: 0"}).Body)
         Dim named As String = "<?xml version=""1.0""?><D:propfind xmlns:D=""DAV:"" xmlns:Z=""urn:z""><D:prop><Z:color/></D:prop></D:propfind>"
         Assert.Contains(">red</color>", server.Send("PROPFIND", url, {alice, "Depth: 0"}, named).Body)
-        server.Send("PROPPATCH", url, {alice}, setBody.Replace("D:set", "D:remove").Replace(">red<", "><"))
-        Assert.DoesNotContain(">red<", server.Send("PROPFIND", url, {alice, "Depth: 0"}).Body)
+        ' Properties move with the file.
+        Assert.Equal(201, server.Send("MOVE", url, {alice, "Destination: http://127.0.0.1:" & server.Port & moved}).Status)
+        Assert.Contains(">red</color>", server.Send("PROPFIND", moved, {alice, "Depth: 0"}).Body)
+        server.Send("PROPPATCH", moved, {alice}, setBody.Replace("D:set", "D:remove").Replace(">red<", "><"))
+        Assert.DoesNotContain(">red<", server.Send("PROPFIND", moved, {alice, "Depth: 0"}).Body)
     End Sub
 
     <Fact>
     Public Sub CompanyFolderAndSubFolderPathSettingsServeTheSameJobs()
-        Dim settings As New Dictionary(Of String, String) From {{"UseCompanyKey", "true"}, {"SubFolderPath", "webdav"}, {"NoTempFile", "true"}, {"DORLEMEXUrl", "http://127.0.0.1:8051/"}}
+        Using company As New Server(8050, "/tmp/obtavia-settings", New Dictionary(Of String, String) From {{"UseCompanyKey", "true"}}, servicePort:=8051)
+            PutFile(company, "1/active/C1/P100/docs/r.txt", "company one")
+            Assert.Contains("/active/C1/P100/docs/", company.Send("PROPFIND", "/active/C1/P100/", {alice, "Depth: 1"}).Body)
+            Assert.Equal("company one", company.Send("GET", "/active/C1/P100/docs/r.txt", {alice}).Body)
+        End Using
+        Dim settings As New Dictionary(Of String, String) From {{"SubFolderPath", "webdav"}, {"NoTempFile", "true"}}
         Using other As New Server(8050, "/tmp/obtavia-settings", settings, servicePort:=8051)
-            PutFile(other, "1/active/C1/P100/docs/r.txt", "company one")
+            PutFile(other, "active/C1/P100/docs/r.txt", "sub folder")
             Dim root As String = other.Send("PROPFIND", "/webdav/", {alice, "Depth: 1"}).Body
             Assert.Contains("<D:href>/webdav/active/</D:href>", root)
             Assert.Contains("<D:ServerVersion>Not applicable</D:ServerVersion>", root)
             Assert.Contains("/webdav/active/C1/P100/docs/", other.Send("PROPFIND", "/webdav/active/C1/P100/", {alice, "Depth: 1"}).Body)
-            Assert.Equal("company one", other.Send("GET", "/webdav/active/C1/P100/docs/r.txt", {alice}).Body)
+            Assert.Equal("sub folder", other.Send("GET", "/webdav/active/C1/P100/docs/r.txt", {alice}).Body)
             ' Without the temp file an upload resumes: each part names the bytes received so far (acl).
             Assert.Equal(308, other.Send("PUT", "/webdav/active/C1/P100/docs/two.txt?acl=5", {alice, "Content-Range: bytes 0-4/10"}, "01234").Status)
             Assert.Equal(200, other.Send("PUT", "/webdav/active/C1/P100/docs/two.txt?acl=10", {alice, "Content-Range: bytes 5-9/10"}, "56789").Status)
-            Assert.Equal("0123456789", File.ReadAllText(DavPath(other, "1/active/C1/P100/docs/two.txt")))
+            Assert.Equal("0123456789", File.ReadAllText(DavPath(other, "active/C1/P100/docs/two.txt")))
+            Assert.Equal(204, other.Send("DELETE", "/webdav/active/C1/P100/docs/r.txt", {alice}).Status)
+            PutFile(other, "active/C1/P100/fold/f.txt")
+            Assert.Equal(201, other.Send("MOVE", "/webdav/active/C1/P100/fold", {alice, "Destination: http://127.0.0.1:8050/webdav/active/C1/P100/moved"}).Status)
+            Assert.False(Directory.Exists(DavPath(other, "active/C1/P100/fold")))
+            Assert.Contains("CALL updateSecurityPath {""projectNumber"":""P100"",""newPath"":""moved""", ServiceLog(other))
         End Using
     End Sub
 

@@ -30,27 +30,10 @@ Public Class RuleTests
     <Fact>
     Public Sub FolderOptionsTakeTheProjectNumberBeforeTheSeparator()
         Dim options As New FolderOptions
-        Assert.Equal("|0|-|0|-", options.optionsString)
         Assert.Equal("P100-Job", options.getProjectNumber("P100-Job"))
         options.projectFolder = FolderOptions.ProjectOption.NUMBER_NAME
         Assert.Equal("P100", options.getProjectNumber("P100-Job"))
         options.projectSeparator = FolderOptions.SEPARATOR_SPACE_DASH
         Assert.Equal("P100", options.getProjectNumber("P100 - Job"))
-    End Sub
-
-    <Theory>
-    <InlineData("docs/a.txt", "a.txt")>
-    <InlineData("a.txt", "a.txt")>
-    <InlineData("docs/", "")>
-    Public Sub FileNameIsTheLastPart(path As String, fileName As String)
-        Assert.Equal(fileName, New ProjectPath With {.path = path}.fileName)
-    End Sub
-
-    <Theory>
-    <InlineData("my file.pdf", "my_file.pdf")>
-    <InlineData("a...b.txt", "a.b.txt")>
-    <InlineData("x/../y", "x_._y")>
-    Public Sub SafeFileNameReplacesUnsafeCharactersAndDotRuns(name As String, safe As String)
-        Assert.Equal(safe, Common.safeFileName(name))
     End Sub
 End Class

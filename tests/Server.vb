@@ -3,7 +3,8 @@ Imports System.Text
 
 ''' <summary>
 ''' Starts the back end the way the README does (start.sh, nginx on 127.0.0.1) and sends it requests.
-''' A copy of the web root with changed settings serves the DB mode and update tests.
+''' Each server runs a copy of the web root whose Web.config names its own data folder and service
+''' port, so a ./start.sh left running on 8080 keeps its data.
 ''' </summary>
 Public Class Server
     Implements IDisposable
@@ -14,28 +15,25 @@ Public Class Server
     Public ReadOnly WebRoot As String
     Private proc As Process
 
-    Public Sub New(port As Integer, dataDir As String, Optional settings As Dictionary(Of String, String) = Nothing, Optional connectionString As String = Nothing, Optional servicePort As Integer = 8081, Optional serviceData As String = Nothing)
+    Public Sub New(port As Integer, dataDir As String, Optional settings As Dictionary(Of String, String) = Nothing, Optional connectionString As String = Nothing, Optional servicePort As Integer = 0, Optional serviceData As String = Nothing)
         Me.Port = port
         Me.DataDir = dataDir
         If Directory.Exists(dataDir) Then Directory.Delete(dataDir, True)
-        WebRoot = Path.Combine(RepoRoot, "src")
-        If settings IsNot Nothing OrElse connectionString IsNot Nothing Then
-            WebRoot = Path.Combine(Path.GetTempPath(), "obtavia-root-" & port)
-            If Directory.Exists(WebRoot) Then Directory.Delete(WebRoot, True)
-            Build()
-            copyDir(Path.Combine(RepoRoot, "src", "bin"), Path.Combine(WebRoot, "bin"))
-            For Each name In {"Global.asax", "MimeTypes.xml"}
-                File.Copy(Path.Combine(RepoRoot, "src", name), Path.Combine(WebRoot, name))
-            Next
-            Dim config As New Xml.XmlDocument
-            config.Load(Path.Combine(RepoRoot, "src", "Web.config"))
-            For Each node As Xml.XmlElement In config.SelectNodes("//appSettings/add")
-                node.SetAttribute("value", node.GetAttribute("value").Replace("/tmp/obtavia", dataDir))
-                If settings IsNot Nothing AndAlso settings.ContainsKey(node.GetAttribute("key")) Then node.SetAttribute("value", settings(node.GetAttribute("key")))
-            Next
-            If connectionString IsNot Nothing Then CType(config.SelectSingleNode("//connectionStrings/add"), Xml.XmlElement).SetAttribute("connectionString", connectionString)
-            config.Save(Path.Combine(WebRoot, "Web.config"))
-        End If
+        WebRoot = Path.Combine(Path.GetTempPath(), "obtavia-root-" & port)
+        If Directory.Exists(WebRoot) Then Directory.Delete(WebRoot, True)
+        Build()
+        copyDir(Path.Combine(RepoRoot, "src", "bin"), Path.Combine(WebRoot, "bin"))
+        For Each name In {"Global.asax", "MimeTypes.xml"}
+            File.Copy(Path.Combine(RepoRoot, "src", name), Path.Combine(WebRoot, name))
+        Next
+        Dim config As New Xml.XmlDocument
+        config.Load(Path.Combine(RepoRoot, "src", "Web.config"))
+        For Each node As Xml.XmlElement In config.SelectNodes("//appSettings/add")
+            node.SetAttribute("value", node.GetAttribute("value").Replace("/tmp/obtavia", dataDir).Replace(":8081/", ":" & servicePort & "/"))
+            If settings IsNot Nothing AndAlso settings.ContainsKey(node.GetAttribute("key")) Then node.SetAttribute("value", settings(node.GetAttribute("key")))
+        Next
+        If connectionString IsNot Nothing Then CType(config.SelectSingleNode("//connectionStrings/add"), Xml.XmlElement).SetAttribute("connectionString", connectionString)
+        config.Save(Path.Combine(WebRoot, "Web.config"))
         Dim psi As New ProcessStartInfo("bash", Path.Combine(RepoRoot, "start.sh")) With {.UseShellExecute = False}
         psi.EnvironmentVariables("PORT") = port.ToString()
         psi.EnvironmentVariables("WEB_ROOT") = WebRoot

@@ -52,7 +52,7 @@ Public Class WebModeTests
 
     <Fact>
     Public Sub DigestIsCheckedByTheService()
-        Dim url As String = " -X PROPFIND http://127.0.0.1:8080/active/C1/P100/"
+        Dim url As String = " -X PROPFIND http://127.0.0.1:" & server.Port & "/active/C1/P100/"
         Assert.Equal(207, Curl("--digest -u alice:alice-pass" & url))
         Assert.Equal(401, Curl("--digest -u alice:wrong" & url))
     End Sub
@@ -68,7 +68,7 @@ Public Class WebModeTests
         Assert.Contains("LOG user " & key & " 1", log)
         Assert.Contains("LOG response " & key & " 201", log)
         Assert.DoesNotContain("GET /active/C1/P100/docs/readme.txt", log)
-        Using r As New StreamReader(New FileStream(Path.Combine(server.DataDir, "logs", "dav.log"), FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+        Using r As New StreamReader(New FileStream(Path.Combine(server.DataDir, "applogs", "dav.log"), FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
             Assert.Contains("Request HTTP Method: MKCOL; File Path: /active/C1/P100/" & name, r.ReadToEnd())
         End Using
     End Sub
@@ -90,7 +90,7 @@ Public Class WebModeTests
         Dim data As String = File.ReadAllText(Path.Combine(Server.RepoRoot, "stubs", "DorlemexService", "service-data.json"))
         data = data.Replace("""requiredVersion"": ""1.0.4.9""", """requiredVersion"": ""0.0.0.1""").Replace("""updatePackage"": """"", """updatePackage"": ""update.zip""")
         File.WriteAllText(Path.Combine(dataDir, "service-data.json"), data)
-        Dim settings As New Dictionary(Of String, String) From {{"DORLEMEXUrl", "http://127.0.0.1:8061/"}}
+        Dim settings As New Dictionary(Of String, String)
         Using updated As New Server(8060, "/tmp/obtavia-update", settings, servicePort:=8061, serviceData:=Path.Combine(dataDir, "service-data.json"))
             Assert.Equal("updated", File.ReadAllText(Path.Combine(updated.WebRoot, "marker.txt")))
         End Using

@@ -4,9 +4,9 @@
 ' data file (users, tickets, security rows). It is written from the callers in src/DORLEMEXInterface.vb and
 ' src/Security.vb only, not from the real service.
 '
-' Run: mono bin/Debug/net48/DorlemexService.exe [--port 8081] [--data service-data.json]
+' Run: mono bin/Debug/net48/DorlemexService.exe [--port 8081] --data service-data.json
 ' Every call is printed to stdout as "CALL <method> <params json> a=<ticket>", followed by a line for what it records.
-' State (callbacks, log entries, security changes, attachments) lives in memory only; the data file is never written.
+' State (callbacks, log entries, security changes) lives in memory only; the data file is never written.
 
 Imports System.Net
 Imports System.Security.Cryptography
@@ -30,7 +30,6 @@ Module Program
     Private callbacks As New Dictionary(Of String, JObject)(StringComparer.Ordinal)
     ' logKey -> log entry
     Private logEntries As New Dictionary(Of String, JObject)(StringComparer.OrdinalIgnoreCase)
-    Private attachments As New List(Of JObject)
 
     Private listener As HttpListener
     Private stopping As Boolean = False
@@ -54,9 +53,6 @@ Module Program
                     End If
                     dataPath = args(i + 1)
                     i += 1
-                Case "-h", "--help"
-                    Console.WriteLine("usage: DorlemexService.exe [--port N] [--data FILE]")
-                    Return 0
                 Case Else
                     Console.Error.WriteLine("unknown argument: " & args(i))
                     Return 2
@@ -64,9 +60,8 @@ Module Program
             i += 1
         End While
 
-        dataPath = ResolveDataPath(dataPath)
         If dataPath Is Nothing OrElse Not File.Exists(dataPath) Then
-            Console.Error.WriteLine("data file not found: " & If(dataPath, "service-data.json"))
+            Console.Error.WriteLine(If(dataPath Is Nothing, "--data FILE is needed", "data file not found: " & dataPath))
             Return 2
         End If
         Try
@@ -131,23 +126,6 @@ Module Program
     End Sub
 
     ' ---------------------------------------------------------------- data
-
-    Private Function ResolveDataPath(given As String) As String
-        If Not String.IsNullOrEmpty(given) Then Return Path.GetFullPath(given)
-        Dim candidates As New List(Of String)
-        candidates.Add(Path.Combine(Directory.GetCurrentDirectory(), "service-data.json"))
-        Dim exeDir As String = AppDomain.CurrentDomain.BaseDirectory
-        candidates.Add(Path.Combine(exeDir, "service-data.json"))
-        ' bin/Debug/net48 -> project folder
-        Try
-            candidates.Add(Path.GetFullPath(Path.Combine(exeDir, "..", "..", "..", "service-data.json")))
-        Catch
-        End Try
-        For Each c As String In candidates
-            If File.Exists(c) Then Return c
-        Next
-        Return candidates(0)
-    End Function
 
     Private Sub LoadData(dataPath As String)
         data = JObject.Parse(File.ReadAllText(dataPath, Encoding.UTF8))
@@ -613,15 +591,6 @@ Module Program
     End Function
 
     Private Function AddAttachment(p As JObject) As JObject
-        Dim entry As New JObject From {
-            {"entity", Str(p, "entity")},
-            {"entityKey", Str(p, "entityKey")},
-            {"addedBy", Str(p, "addedBy")},
-            {"fileName", Str(p, "fileName")},
-            {"path", Str(p, "path")},
-            {"size", Str(p, "size")}
-        }
-        attachments.Add(entry)
         Say("ATTACHMENT " & Str(p, "entity") & " " & Str(p, "entityKey") & " " & Str(p, "fileName") & " " &
             Str(p, "path") & " " & Str(p, "size") & " by " & Str(p, "addedBy"))
         Return New JObject From {{"ok", True}}

@@ -12,8 +12,7 @@ CREATE TABLE IF NOT EXISTS Users (
     UserID VARCHAR(100) NOT NULL PRIMARY KEY,
     Password VARCHAR(500) NULL,          -- stored encrypted; the app decrypts it
     UserKey BIGINT NOT NULL,
-    CompanyKey BIGINT NOT NULL,
-    OwnerCompanyKey BIGINT NULL
+    CompanyKey BIGINT NOT NULL
 );
 
 CREATE TABLE IF NOT EXISTS WebDavLog (
@@ -39,9 +38,7 @@ CREATE TABLE IF NOT EXISTS WebDavSecurity (
     DeleteFile TINYINT NOT NULL DEFAULT 0,
     DeleteFolder TINYINT NOT NULL DEFAULT 0,
     RenameMoveFolder TINYINT NOT NULL DEFAULT 0,
-    RenameMoveFile TINYINT NOT NULL DEFAULT 0,
-    KEY IX_WebDavSecurity_User (UserKey, ProjectNumber),
-    KEY IX_WebDavSecurity_Company (CompanyKey, ProjectNumber)
+    RenameMoveFile TINYINT NOT NULL DEFAULT 0
 );
 
 CREATE TABLE IF NOT EXISTS Attachments (
@@ -70,7 +67,7 @@ DELIMITER $$
 
 CREATE PROCEDURE sptUserGetByID(IN UserID VARCHAR(100))
 BEGIN
-    SELECT u.UserID, u.Password, u.UserKey, u.CompanyKey, u.OwnerCompanyKey
+    SELECT u.UserID, u.Password, u.UserKey, u.CompanyKey
     FROM Users u
     WHERE u.UserID = UserID;
 END$$

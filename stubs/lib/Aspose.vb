@@ -12,10 +12,7 @@ End Namespace
 Namespace Global.Aspose.Pdf.Facades
     ''' <summary>Plain stand-in: converts nothing (it is never reached past the licence).</summary>
     Public Class PdfConverter
-        Implements IDisposable
-        Private _file As String
         Public Sub BindPdf(path As String)
-            _file = path
         End Sub
         Public Sub DoConvert()
         End Sub
@@ -26,10 +23,6 @@ Namespace Global.Aspose.Pdf.Facades
             Throw New InvalidOperationException("No page image: the PdfConverter stand-in renders nothing.")
         End Sub
         Public Sub Close()
-            _file = Nothing
-        End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Close()
         End Sub
     End Class
 End Namespace

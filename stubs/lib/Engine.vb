@@ -149,11 +149,6 @@ Namespace Global.ITHit.WebDAV.Server
 
         ''' <summary>The decoded request path relative to the application, as passed to GetHierarchyItem.</summary>
         Public ReadOnly Property Path As String
-        Public ReadOnly Property HttpRequest As HttpRequest
-            Get
-                Return _req
-            End Get
-        End Property
         Public ReadOnly Property Headers As NameValueCollection
             Get
                 Return _req.Headers
@@ -164,16 +159,6 @@ Namespace Global.ITHit.WebDAV.Server
                 Return _req.HttpMethod
             End Get
         End Property
-        Public ReadOnly Property RawUrl As String
-            Get
-                Return _req.RawUrl
-            End Get
-        End Property
-        Public ReadOnly Property Url As Uri
-            Get
-                Return _req.Url
-            End Get
-        End Property
         Public ReadOnly Property ApplicationPath As String
             Get
                 Return _req.ApplicationPath
@@ -182,16 +167,6 @@ Namespace Global.ITHit.WebDAV.Server
         Public ReadOnly Property ContentType As String
             Get
                 Return _req.ContentType
-            End Get
-        End Property
-        Public ReadOnly Property ContentLength As Long
-            Get
-                Return _req.ContentLength
-            End Get
-        End Property
-        Public ReadOnly Property QueryString As NameValueCollection
-            Get
-                Return _req.QueryString
             End Get
         End Property
         Public ReadOnly Property Files As HttpFileCollection
@@ -278,11 +253,6 @@ Namespace Global.ITHit.WebDAV.Server
         Public Sub New(resp As HttpResponse)
             _resp = resp
         End Sub
-        Public ReadOnly Property HttpResponse As HttpResponse
-            Get
-                Return _resp
-            End Get
-        End Property
         Public Property StatusCode As Integer Implements IResponse.StatusCode
             Get
                 Return _resp.StatusCode
@@ -742,24 +712,8 @@ Namespace Global.ITHit.WebDAV.Server
 
         Private Sub DoGet(req As Request, resp As IResponse, item As IHierarchyItem, headOnly As Boolean)
             If item Is Nothing Then resp.StatusCode = 404 : Return
-            Dim folder As IFolder = TryCast(item, IFolder)
-            If folder IsNot Nothing Then
-                resp.StatusCode = 200
-                SetContentType(resp, "text/html; charset=utf-8")
-                If headOnly Then Return
-                Dim sb As New StringBuilder("<html><body><ul>")
-                Dim ch As IHierarchyItem() = folder.Children
-                If ch IsNot Nothing Then
-                    For Each c As IHierarchyItem In ch
-                        If c Is Nothing Then Continue For
-                        sb.Append("<li><a href=""").Append(HttpUtility.HtmlAttributeEncode(ItemHref(req, c))).Append(""">").Append(HttpUtility.HtmlEncode(c.Name)).Append("</a></li>")
-                    Next
-                End If
-                sb.Append("</ul></body></html>")
-                Dim b As Byte() = Encoding.UTF8.GetBytes(sb.ToString())
-                resp.OutputStream.Write(b, 0, b.Length)
-                Return
-            End If
+            ' GetHandler answers a folder GET itself (a zip); a folder HEAD gets 200 and no body.
+            If TypeOf item Is IFolder Then resp.StatusCode = 200 : Return
             Dim res As IResource = TryCast(item, IResource)
             If res Is Nothing Then resp.StatusCode = 405 : Return
             Dim length As Long = res.ContentLength

@@ -6,16 +6,11 @@ Namespace Global.WebsitesScreenshot
         Implements IDisposable
 
         Public Enum Result
-            Captured = 0
-            Failed = 1
-            Timeout = 2
-            LicenseRefused = 3
+            Captured
+            LicenseRefused
         End Enum
 
-        Private ReadOnly _key As String
-
         Public Sub New(key As String)
-            _key = key
         End Sub
 
         Public Function CaptureWebpage(url As String) As Result
