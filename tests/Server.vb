@@ -52,9 +52,14 @@ Public Class Server
         Loop
     End Sub
 
+    Private Shared built As Boolean
+
+    ''' <summary>Builds the back end once a test run, before the first server copies its bin folder.</summary>
     Public Shared Sub Build()
         SyncLock GetType(Server)
+            If built Then Return
             Run("dotnet", "build """ & Path.Combine(RepoRoot, "src", "ObtaVia.vbproj") & """ -nologo -v q")
+            built = True
         End SyncLock
     End Sub
 
