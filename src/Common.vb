@@ -141,6 +141,7 @@ Public Module Common
         ' These calls pass no company key, so the company folder is not appended.
         If isUnderFolder(fullPath, attachmentFilePath().ToLower) _
         Or isUnderFolder(fullPath, reviewFilePath().ToLower) _
+        Or isUnderFolder(fullPath, U.GetAppSetting("DAVTempPath").ToLower) _
         Then
             Return True
         End If
@@ -174,7 +175,7 @@ Public Module Common
     End Function
 
     Private Function isUnderFolder(fullPath As String, folderPath As String) As Boolean
-        If String.IsNullOrEmpty(folderPath) Then Return True
+        If String.IsNullOrEmpty(folderPath) Then Return False
         Dim basePath As String
         Try
             ' Trailing backslashes are trimmed so a configured folder compares the same with or
@@ -407,8 +408,8 @@ Public Module Common
                 app("MimeTypes") = itemList
                 Return itemList
             Catch ex As Exception
-                writeMessage("Error loading MIME types: " & ex.Message, Nothing, ITHit.WebDAV.Logger.LogLevel.Debug)
-                Dim items(1) As MimeTypeItem
+                writeMessage("Error loading MIME types: " & ex.Message, Nothing, ITHit.WebDAV.Logger.LogLevel.Error)
+                Dim items(0) As MimeTypeItem
                 items(0) = New MimeTypeItem("mp4", "video/mp4")
                 app("MimeTypes") = items
                 Return items
@@ -450,7 +451,7 @@ Public Module Common
         ' cntr 3, and "..." is replaced to give "a.b".
         Dim cntr As Integer = lastIdx - idx
         Dim replaceStr As String = New String(".", cntr)
-        Return fileName.Replace(replaceStr, ".")
+        Return replaceMultipleDots(fileName.Replace(replaceStr, "."))
     End Function
 
 End Module

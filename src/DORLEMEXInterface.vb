@@ -524,7 +524,7 @@ Public Class DORLEMEXInterface
                 wj.clearParams()
                 wj.addParam("method", method)
                 wj.addParam("url", url)
-                Dim resp As ASObject = wj.exec("logRequest", False)
+                Dim resp As ASObject = wj.exec("logRequest", True)
                 ' In web mode the key comes back as logKey in the response; a Nothing response
                 ' falls through to Guid.Empty.
                 If resp IsNot Nothing Then Return u.cGUID(u.OverrideBlank(resp("logKey")))
@@ -549,7 +549,7 @@ Public Class DORLEMEXInterface
                 wj.clearParams()
                 wj.addParam("logKey", logKey.ToString)
                 wj.addParam("responseCode", responseCode)
-                wj.exec("logResponse", False)
+                wj.exec("logResponse", True)
             End If
         Catch ex As Exception
             'do nothing
@@ -571,7 +571,7 @@ Public Class DORLEMEXInterface
             Else
                 wj.clearParams()
                 wj.addParam("logKey", logKey.ToString)
-                wj.exec("logUser", False)
+                wj.exec("logUser", True)
             End If
         Catch ex As Exception
             'do nothing
@@ -598,7 +598,7 @@ Public Class DORLEMEXInterface
             wj.addParam("nullPath", nullPath)
             Try
                 writeMessage("Getting security from DORLEMEX. userKey: " + _userKey.ToString + ". projectNumber: " + projectNumber + ". path: " + path + ". nullPath: " + nullPath.ToString)
-                Dim resp As ASObject = wj.exec("getSecurity", False)
+                Dim resp As ASObject = wj.exec("getSecurity", True)
                 If (resp IsNot Nothing AndAlso resp("data") IsNot Nothing) Then
                     writeMessage("resp('data') is not null")
                     ' The service returns rows under data.table. Any other shape, or an
@@ -637,7 +637,7 @@ Public Class DORLEMEXInterface
             wj.addParam("originalPath", originalPath)
             wj.addParam("newPath", newPath)
             wj.addParam("isCopy", isCopy)
-            wj.exec("updateSecurityPath", False)
+            wj.exec("updateSecurityPath", True)
         End If
         writeMessage("updateSecurityPath complete")
     End Sub
@@ -657,7 +657,7 @@ Public Class DORLEMEXInterface
             wj.clearParams()
             wj.addParam("projectNumber", projectNumber)
             wj.addParam("path", path)
-            wj.exec("deleteSecurityPath", False)
+            wj.exec("deleteSecurityPath", True)
         End If
     End Sub
 
@@ -685,7 +685,7 @@ Public Class DORLEMEXInterface
             wj.addParam("fileName", fileName)
             wj.addParam("path", path)
             wj.addParam("size", size)
-            wj.exec("addAttachment", False)
+            wj.exec("addAttachment", True)
         End If
     End Sub
 
@@ -700,7 +700,7 @@ Public Class DORLEMEXInterface
             writeMessage("Checking required version. Current version: " + Common.serverVersion)
             If wj Is Nothing Then wj = New HTTP(Common.DORLEMEXUrl)
             wj.clearParams()
-            Dim resp As ASObject = wj.exec("checkVersion", False)
+            Dim resp As ASObject = wj.exec("checkVersion", True)
             If resp IsNot Nothing Then
                 Dim rVersion As String = u.OverrideBlank(resp("requiredVersion"))
                 If rVersion.Length > 0 Then

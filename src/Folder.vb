@@ -364,13 +364,14 @@ Public Class Folder
             Dim folderToCopy As New Folder(dir, engine)
             ' Copying into a folder inside itself goes through the temp folder, so the copy never
             ' reads its own output.
-            Me.CopyTo(folderToCopy, tempFolder, True)
+            Dim tempResult As WebDAVResponse = Me.CopyTo(folderToCopy, tempFolder, True)
 
             'copy from temp folder to destination folder
             dir = New DirectoryInfo(u.EndsWith(u.EndsWith(tempPath, "\") & tempFolder, "\"))
             folderToCopy = New Folder(dir, engine)
-            ' The move deletes the temp folder once everything has moved.
-            folderToCopy.MoveTo(Me, destName)
+            ' The move deletes the temp folder once everything has moved. What fails is answered.
+            If tempResult.IsSuccess Then tempResult = folderToCopy.MoveTo(f, destName)
+            If Not tempResult.IsSuccess Then result.AddResponses(If(TryCast(tempResult, MultistatusResponse)?.Responses, {New ItemResponse(fileNameDAV, tempResult)}))
         Else
 
             Dim di As DirectoryInfo
@@ -637,7 +638,8 @@ Public Class Folder
                     Dim locks = hierarchyItem.ActiveLocks
 
                     If locks.Length = 0 OrElse ClientHasLocks(locks, clientLockTokens) Then
-                        hierarchyItem.Delete()
+                        Dim deleteResult As WebDAVResponse = hierarchyItem.Delete()
+                        If Not deleteResult.IsSuccess Then resultList.Add(New ItemResponse(hierarchyItem.GetHierarchyPath(), deleteResult))
                     Else
                         resultList.Add(New ItemResponse(hierarchyItem.GetHierarchyPath(), New LockedResponse()))
                     End If

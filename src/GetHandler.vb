@@ -80,7 +80,7 @@ Public Class GetHandler
                         'write file content into reposense
                         HttpContext.Current.Response.ContentType = "application/x-zip-compressed"
                         HttpContext.Current.Response.AppendHeader(
-                    "Content-Disposition", "attachment; filename=" & fld.Name & ".zip")
+                    "Content-Disposition", "attachment; filename=""" & fld.Name & ".zip""")
 
                         'return zip file as Response
                         HttpContext.Current.Response.TransmitFile(tmpZip)
@@ -111,8 +111,8 @@ Public Class GetHandler
                     Dim embedOverride As String = u.OverrideBlank(u.GetAppSetting("EmbedOverride"))
                     Dim isOverride As Boolean = False
                     If embedOverride.Length > 0 Then
-                        ' The trailing comma lets the last entry match ext plus a comma. With
-                        ' "pdf,doc", a.pdf finds "pdf," and is embedded.
+                        ' The trailing comma lets the last entry match a comma, ext and a comma. With
+                        ' "pdf,doc", a.pdf finds ",pdf," and is embedded.
                         If Not embedOverride.EndsWith(",") Then embedOverride = embedOverride & ","
 
 
@@ -123,7 +123,7 @@ Public Class GetHandler
                             'extension is after last dot to the end of item.Name
                             Dim ext As String = item.Name.Substring(lastDot + 1)
                             'separate ext by , and iterate through these extensions from embedOverride to check if current extension is included
-                            Dim i As Integer = embedOverride.ToLower.IndexOf(ext.ToLower & ",")
+                            Dim i As Integer = ("," & embedOverride.ToLower).IndexOf("," & ext.ToLower & ",")
                             If Not i < 0 Then
                                 isOverride = True
                             End If

@@ -22,13 +22,13 @@ Public Class Global_asax
         ' Ensure IIS Web.config has allowDoubleEscaping="true"
         Try
             ' Web.config is looked up in the application's physical root folder.
-            Dim webConfigPath As String = utils.EndsWith(Server.MapPath(HttpContext.Current.Request.ApplicationPath), "\") & "Web.config"
+            Dim webConfigPath As String = utils.EndsWith(HttpRuntime.AppDomainAppPath, IO.Path.DirectorySeparatorChar) & "Web.config"
             If (IO.File.Exists(webConfigPath)) Then
                 Dim webConfig As New XmlDocument
                 webConfig.Load(webConfigPath)
                 Dim save As Boolean = False
                 ' Only the first system.webServer/security/requestFiltering element is changed; if
-                ' any level is missing, nothing is added and the file is not saved.
+                ' any level is missing or the attribute is already "true", nothing is changed and the file is not saved.
                 Dim nodeList As XmlNodeList = webConfig.GetElementsByTagName("system.webServer")
                 If (nodeList IsNot Nothing) Then
                     If (nodeList.Count > 0) Then
@@ -43,7 +43,7 @@ Public Class Global_asax
                                         If (nodeList IsNot Nothing) Then
                                             If (nodeList.Count > 0) Then
                                                 element = nodeList(0)
-                                                If (element IsNot Nothing) Then
+                                                If (element IsNot Nothing) AndAlso element.GetAttribute("allowDoubleEscaping") <> "true" Then
                                                     utils.XMLSetAttrValue(webConfig, element, "allowDoubleEscaping", "true")
                                                     save = True
                                                 End If

@@ -127,6 +127,7 @@ Public Class ProppatchHandler
                                                             End If
                                                         Catch ex As Exception
                                                             writeMessage("Error while checking to see if file exists: " & ex.Message, LogLevel.Debug)
+                                                            reviewErrors = True
                                                         End Try
                                                     End If
 
@@ -252,7 +253,7 @@ Public Class ProppatchHandler
         If searchAllProjects Then
             searchQueryText &= "SCOPE('DEEP TRAVERSAL OF """ & winBasePath & ACTIVE_FOLDER & """', 'DEEP TRAVERSAL OF """ & winBasePath & "archive""')"
         Else
-            searchQueryText &= "SCOPE('DEEP TRAVERSAL OF """ & winBasePath & projectFolderPath.Replace("/", "\") & """')"
+            searchQueryText &= "SCOPE('DEEP TRAVERSAL OF """ & u.DBSafe(winBasePath & projectFolderPath.Replace("/", "\")) & """')"
         End If
         searchQueryText &= " WHERE (FREETEXT('" & u.DBSafe(searchText) & "') OR FileName LIKE '%" & u.DBSafe(searchText) & "%' OR CONTAINS('""" & u.DBSafe(searchText) & "*""'))"
 
@@ -281,6 +282,8 @@ Public Class ProppatchHandler
             Return searchResults.ToArray
         Catch ex As Exception
             writeMessage("Error in search: " & ex.Message, LogLevel.Debug)
+        Finally
+            oOLEDBConnection.Close()
         End Try
         Return New ArrayList().ToArray
     End Function
@@ -390,7 +393,7 @@ Public Class ProppatchHandler
     Private Function convertWebsite(reviewPath As String, url As String, nextFileNumber As Integer) As Integer
         Dim pageNumber As Integer = -1
         Try
-            Dim screenshot As New WebsitesScreenshot.WebsitesScreenshot("YOUR_LICENSE_KEY")
+            Using screenshot As New WebsitesScreenshot.WebsitesScreenshot("YOUR_LICENSE_KEY")
             With screenshot
                 Dim Result As WebsitesScreenshot.WebsitesScreenshot.Result = .CaptureWebpage(url)
                 If Result = WebsitesScreenshot.WebsitesScreenshot.Result.Captured Then
@@ -401,7 +404,7 @@ Public Class ProppatchHandler
                     writeMessage("Result not Captured: " & CInt(Result), LogLevel.Debug)
                 End If
             End With
-            screenshot.Dispose()
+            End Using
         Catch ex As Exception
             writeMessage("Error in convertWebsite: " & ex.Message, LogLevel.Debug)
         End Try

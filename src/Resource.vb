@@ -341,6 +341,7 @@ Public Class Resource
                             System.IO.File.Delete(tempUploadName)
                         Catch ex As Exception
                             writeMessage("Error renaming temp file: " + tempUploadName + " to " + actualFilePath + ". Message: " + ex.Message, LogLevel.Debug)
+                            Return New Response.ConflictResponse()
 
                         End Try
 
@@ -365,9 +366,9 @@ Public Class Resource
 
 
             ElseIf startIndex < actualCL Then
-                ' the file has been cancelled. Delete the temp file
+                ' the file has been cancelled. Delete the temp file, if one was used
                 writeMessage("Deleting temp file: " + tempUploadName, LogLevel.Debug)
-                System.IO.File.Delete(tempUploadName)
+                If tempUploadName.Length > 0 Then System.IO.File.Delete(tempUploadName)
 
             End If
 
@@ -389,6 +390,7 @@ Public Class Resource
 
         Catch ex As Exception
             writeMessage("Error in SaveFromStream. Message: " + ex.Message, LogLevel.Debug)
+            Return New Response.ConflictResponse()
         End Try
 
 
@@ -491,6 +493,8 @@ Public Class Resource
             ' during the duration of the upload.
             tempUploadName = actualPath + "_" + DORLEMEX.userKey.ToString + "_" + Now.Ticks.ToString + ".tmp"
             engine.tempUploadName = tempUploadName
+            ' A resumed part starts from what the earlier parts stored in the file.
+            If startIndex > 0 And File.Exists(actualPath) Then File.Copy(actualPath, tempUploadName, True)
             actualPath = tempUploadName
         End If
 
@@ -525,6 +529,8 @@ Public Class Resource
 
             ' Set the stream position to the defined start index to resume upload with.
             fs.Seek(startIndex, SeekOrigin.Begin)
+            ' Bytes past the start index belong to an older upload.
+            fs.SetLength(startIndex)
 
             ' Creating the buffer for reading chunks from the request stream.
             Dim buffer As Byte() = New Byte(bufSize - 1) {}

@@ -77,7 +77,8 @@ Public Class Security
                         secItem = New SecurityItem(Nothing)
                         secItem.viewFolder = True
                     Else
-                        If relativePath.StartsWith("attachments") Or relativePath.StartsWith("reviews") Or relativePath.StartsWith(ACTIVE_FOLDER) Or relativePath.StartsWith("archive") Then
+                        Dim firstFolder As String = relativePath.Split("/"c)(0)
+                        If firstFolder = "attachments" Or firstFolder = "reviews" Or firstFolder = ACTIVE_FOLDER Or firstFolder = "archive" Then
                             writeMessage("Security: It is one of the special folders, all rights except deleteFile and deleteFolder")
                             secItem = New SecurityItem(True)
                             secItem.deleteFile = False

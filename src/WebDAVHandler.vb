@@ -38,7 +38,7 @@ Public Class WebDAVHandler
         End If
 
         If httpMethod = "GET" And filePath.EndsWith("/crossdomain.xml") Then
-            context.Response.Write("<?xml version=""1.0""?><!DOCTYPE cross-domain-policy SYSTEM ""http://www.macromedia.com/xml/dtds/cross-domain-policy.dtd""><cross-domain-policy><allow-access-from domain=""*"" /></cross-domain-policy>")
+            context.Response.Write("<?xml version=""1.0""?><!DOCTYPE cross-domain-policy SYSTEM ""http://www.macromedia.com/xml/dtds/cross-domain-policy.dtd""><cross-domain-policy><allow-access-from domain=""" & If(Uri.IsWellFormedUriString(Common.DORLEMEXUrl, UriKind.Absolute), New Uri(Common.DORLEMEXUrl).Host, "") & """ /></cross-domain-policy>")
             context.Response.End()
             Exit Sub
         End If

@@ -1,6 +1,6 @@
 ' Stand-in for the Windows Indexing Service reached through OleDb ("Provider=MSIDXS.1"), compiled
 ' into the project so that it wins over System.Data's OleDb (not implemented on Mono). It runs the
-' query's SCOPE('DEEP TRAVERSAL OF "folder"', ...), FREETEXT, CONTAINS and FileName LIKE terms
+' query's SCOPE('DEEP TRAVERSAL OF "folder"', ...) (a quote in a quoted text doubled), FREETEXT, CONTAINS and FileName LIKE terms
 ' over the files on disk and returns the selected columns Path, FileName, Write and Size.
 Imports System.IO
 Imports System.Text.RegularExpressions
@@ -33,7 +33,7 @@ Namespace Global.System.Data.OleDb
         End Sub
 
         Public Function ExecuteReader() As OleDbDataReader
-            Dim scopes As MatchCollection = Regex.Matches(query, "DEEP TRAVERSAL OF ""([^""]*)""", RegexOptions.IgnoreCase)
+            Dim scopes As MatchCollection = Regex.Matches(query, "'DEEP TRAVERSAL OF ""((?:[^""']|'')*)""'", RegexOptions.IgnoreCase)
             Dim freeText As Match = Regex.Match(query, "FREETEXT\('((?:[^']|'')*)'\)", RegexOptions.IgnoreCase)
             Dim contains As Match = Regex.Match(query, "CONTAINS\('""((?:[^""'])*)\*?""'\)", RegexOptions.IgnoreCase)
             Dim nameLike As Match = Regex.Match(query, "FileName LIKE '%((?:[^']|'')*)%'", RegexOptions.IgnoreCase)
@@ -43,7 +43,7 @@ Namespace Global.System.Data.OleDb
 
             Dim rows As New List(Of Object())
             For Each scope As Match In scopes
-                Dim root As String = scope.Groups(1).Value
+                Dim root As String = scope.Groups(1).Value.Replace("''", "'")
                 Dim dir As String = root.Replace("\", "/")
                 If Not Directory.Exists(dir) Then Continue For
                 For Each file As String In Directory.GetFiles(dir, "*", SearchOption.AllDirectories)

@@ -96,6 +96,12 @@ Public Class FileJobTests
         Assert.Equal("second", File.ReadAllText(Path.Combine(dir, "new.txt")))
         Assert.Equal(403, server.Send("PUT", project & "up/evil.exe", {alice}, "MZ").Status)
         Assert.Equal({"a.txt", "new.txt"}, Directory.GetFiles(dir).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
+        ' Through the temp file an upload resumes too: each part names the bytes received so far (acl).
+        Assert.Equal(308, server.Send("PUT", project & "up/two.txt?acl=5", {alice, "Content-Range: bytes 0-4/10"}, "01234").Status)
+        Assert.Equal(200, server.Send("PUT", project & "up/two.txt?acl=10", {alice, "Content-Range: bytes 5-9/10"}, "56789").Status)
+        Assert.Equal("0123456789", File.ReadAllText(Path.Combine(dir, "two.txt")))
+        ' A temp name too long for the disk is an error, not an empty file.
+        Assert.Equal(409, server.Send("PUT", project & "up/" & New String("n"c, 236), {alice}, "x").Status)
     End Sub
 
     <Fact>
@@ -108,6 +114,10 @@ Public Class FileJobTests
         Directory.CreateDirectory(Path.Combine(server.DataDir, "attach", "attachments", "Contract_42"))
         Assert.Equal(201, server.Send("POST", "/attachments/Contract_42/p.txt?acl=7", form, body).Status)
         Assert.Contains("ATTACHMENT Contract 42 p.txt Contract_42 7 by 1", ServiceLog(server))
+        Assert.Equal(201, server.Send("POST", "/attachments/Contract_42/a%26b.txt?acl=7", form, body).Status)
+        Assert.Contains("ATTACHMENT Contract 42 a&b.txt", ServiceLog(server))
+        Assert.Equal(200, server.Send("PUT", "/attachments/Contract_42/p.txt", {alice}, "short").Status)
+        Assert.Equal("short", File.ReadAllText(Path.Combine(server.DataDir, "attach", "attachments", "Contract_42", "p.txt")))
     End Sub
 
     <Fact>
@@ -166,6 +176,10 @@ Public Class FileJobTests
         server.Send("COPY", project & "cp/sub/", {alice, dest("cp/sub/sub")})
         Assert.True(File.Exists(Path.Combine(dir, "sub", "sub", "d.txt")))
         Assert.False(Directory.Exists(Path.Combine(dir, "sub", "sub", "sub")))
+        Dim temp As Integer = Directory.GetFileSystemEntries(Path.Combine(server.DataDir, "temp")).Length
+        Assert.Equal(207, server.Send("COPY", project & "cp/", {alice, dest("cp/sub/cp")}).Status)
+        Assert.True(File.Exists(Path.Combine(dir, "sub", "cp", "a.txt")))
+        Assert.Equal(temp, Directory.GetFileSystemEntries(Path.Combine(server.DataDir, "temp")).Length)
         Assert.Equal(403, server.Send("COPY", project & "cp/a.txt", {Ticket("T-bob"), dest("cp/c.txt")}).Status)
     End Sub
 
@@ -206,6 +220,10 @@ Public Class FileJobTests
         Dim relock As String = server.Send("LOCK", url, {alice}, lockBody).Headers("Lock-Token")
         Assert.Equal(204, server.Send("DELETE", url, {alice, "If: (" & relock & ")"}).Status)
         Assert.Equal(201, server.Send("PUT", url, {alice}, "new").Status)
+        ' A copy onto itself into a folder locked by another answers the lock.
+        Directory.CreateDirectory(Path.Combine(dir, "sub"))
+        server.Send("LOCK", project & "lk/sub", {Ticket("T-admin"), "Depth: 0"}, lockBody)
+        Assert.Contains("423", server.Send("COPY", project & "lk/", {alice, "Destination: http://127.0.0.1:" & server.Port & project & "lk/sub/lk"}).Body)
     End Sub
 
     <Fact>
@@ -231,7 +249,7 @@ Public Class FileJobTests
             Assert.Contains("/active/C1/P100/docs/", company.Send("PROPFIND", "/active/C1/P100/", {alice, "Depth: 1"}).Body)
             Assert.Equal("company one", company.Send("GET", "/active/C1/P100/docs/r.txt", {alice}).Body)
         End Using
-        Dim settings As New Dictionary(Of String, String) From {{"SubFolderPath", "webdav"}, {"NoTempFile", "true"}}
+        Dim settings As New Dictionary(Of String, String) From {{"SubFolderPath", "webdav"}, {"NoTempFile", "true"}, {"DAVTempPath", ""}}
         Using other As New Server(8050, "/tmp/obtavia-settings", settings, servicePort:=8051)
             PutFile(other, "active/C1/P100/docs/r.txt", "sub folder")
             Dim root As String = other.Send("PROPFIND", "/webdav/", {alice, "Depth: 1"}).Body
@@ -243,6 +261,10 @@ Public Class FileJobTests
             Assert.Equal(308, other.Send("PUT", "/webdav/active/C1/P100/docs/two.txt?acl=5", {alice, "Content-Range: bytes 0-4/10"}, "01234").Status)
             Assert.Equal(200, other.Send("PUT", "/webdav/active/C1/P100/docs/two.txt?acl=10", {alice, "Content-Range: bytes 5-9/10"}, "56789").Status)
             Assert.Equal("0123456789", File.ReadAllText(DavPath(other, "active/C1/P100/docs/two.txt")))
+            ' A part that ends before the bytes it names was cut off.
+            Assert.Equal(308, other.Send("PUT", "/webdav/active/C1/P100/docs/cut.txt?acl=7", {alice, "Content-Range: bytes 0-4/10"}, "01234").Status)
+            ' No DAVTempPath allows no folder beside the DAV ones.
+            Assert.Equal(405, other.Send("PUT", "/webdav/rogue.txt", {Ticket("T-admin")}, "x").Status)
             Assert.Equal(204, other.Send("DELETE", "/webdav/active/C1/P100/docs/r.txt", {alice}).Status)
             PutFile(other, "active/C1/P100/fold/f.txt")
             Assert.Equal(201, other.Send("MOVE", "/webdav/active/C1/P100/fold", {alice, "Destination: http://127.0.0.1:8050/webdav/active/C1/P100/moved"}).Status)
@@ -258,6 +280,7 @@ Public Class FileJobTests
         Directory.CreateDirectory(DavPath(server, "active2"))
         Assert.Equal(405, server.Send("PUT", "/active2/f.txt", {admin}, "x").Status)
         Assert.Equal("", File.ReadAllText(DavPath(server, "active2/f.txt")))
+        Assert.Equal(403, server.Send("GET", "/active2/f.txt", {alice}).Status)
         PutFile(server, "active/loose.txt")
         Assert.Equal(405, server.Send("DELETE", "/active/loose.txt", {admin}).Status)
         Assert.True(File.Exists(DavPath(server, "active/loose.txt")))

@@ -140,6 +140,9 @@ Public Class ProppatchCommandTests
         Assert.Equal(500, reply.Status)
         Dim ticks = File.GetLastWriteTimeUtc(Docs & "/notes.txt").Ticks
         Assert.Equal("SearchList=active\c1\p100\docs\notes.txt|notes.txt|" & ticks & "|18:", reply.Body)
+        Directory.CreateDirectory(Docs & "/o'neil")
+        File.WriteAllText(Docs & "/o'neil/q.txt", "cherry")
+        Assert.Contains("o'neil\q.txt|q.txt|", Command("/active/C1/P100/docs/o'neil/", "Search", "cherry~False").Body)
     End Sub
 
     <Theory>

@@ -14,7 +14,11 @@ Public Class StartTests
 
     <Fact>
     Public Sub StartMakesTheLogFileFolder()
-        Assert.True(File.Exists(Path.Combine(server.DataDir, "applogs", "dav.log")))
+        Dim log As String = Path.Combine(server.DataDir, "applogs", "dav.log")
+        Assert.True(File.Exists(log))
+        ' Web.config already allows double escaping, so it is not written again and the application does not restart.
+        server.Send("GET", "/?version=1")
+        Assert.Single(File.ReadAllLines(log).Where(Function(l) l.Contains("Application starting")))
     End Sub
 
     <Fact>
@@ -22,7 +26,7 @@ Public Class StartTests
         Dim options = server.Send("OPTIONS", "/")
         Assert.Equal(200, options.Status)
         Assert.Contains("2", options.Headers("DAV"))
-        Assert.Contains("<allow-access-from domain=""*"" />", server.Send("GET", "/crossdomain.xml").Body)
+        Assert.Contains("<allow-access-from domain=""127.0.0.1"" />", server.Send("GET", "/crossdomain.xml").Body)
     End Sub
 
     <Fact>

@@ -276,50 +276,14 @@ Module Program
         End Try
     End Sub
 
-    ' Splits "m=<method>&params=<json>&a=<escaped ticket>". params is escaped only for some methods,
-    ' so the raw JSON may contain & + =: params runs from the first "&params=" to the last "&a=".
+    ' Reads the form body "m=<method>&params=<json>&a=<ticket>" as a form is read: fields split on
+    ' "&", each value URL-decoded.
     Private Sub SplitBody(body As String, ByRef method As String, ByRef params As String, ByRef ticket As String)
-        method = ""
-        params = ""
-        ticket = ""
-        If body Is Nothing Then body = ""
-        Dim rest As String = body
-        If rest.StartsWith("m=", StringComparison.Ordinal) Then rest = rest.Substring(2)
-        Dim pIdx As Integer = rest.IndexOf("&params=", StringComparison.Ordinal)
-        If pIdx < 0 Then
-            ' no params field: m=<method>[&a=<ticket>]
-            Dim aOnly As Integer = rest.LastIndexOf("&a=", StringComparison.Ordinal)
-            If aOnly >= 0 Then
-                method = rest.Substring(0, aOnly)
-                ticket = SafeUnescape(rest.Substring(aOnly + 3))
-            Else
-                method = rest
-            End If
-        Else
-            method = rest.Substring(0, pIdx)
-            Dim after As String = rest.Substring(pIdx + "&params=".Length)
-            Dim aIdx As Integer = after.LastIndexOf("&a=", StringComparison.Ordinal)
-            If aIdx >= 0 Then
-                params = after.Substring(0, aIdx)
-                ticket = SafeUnescape(after.Substring(aIdx + 3))
-            Else
-                params = after
-            End If
-        End If
-        method = SafeUnescape(method).Trim()
-        params = params.Trim()
-        If params.Length > 0 AndAlso Not params.StartsWith("{", StringComparison.Ordinal) Then
-            params = SafeUnescape(params).Trim()
-        End If
+        Dim form = System.Web.HttpUtility.ParseQueryString(If(body, ""))
+        method = If(form("m"), "").Trim()
+        params = If(form("params"), "").Trim()
+        ticket = If(form("a"), "")
     End Sub
-
-    Private Function SafeUnescape(s As String) As String
-        Try
-            Return Uri.UnescapeDataString(s)
-        Catch
-            Return s
-        End Try
-    End Function
 
     Private Function Dispatch(body As String) As JObject
         Dim method As String = Nothing, rawParams As String = Nothing, a As String = Nothing
