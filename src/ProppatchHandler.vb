@@ -394,16 +394,16 @@ Public Class ProppatchHandler
         Dim pageNumber As Integer = -1
         Try
             Using screenshot As New WebsitesScreenshot.WebsitesScreenshot("YOUR_LICENSE_KEY")
-            With screenshot
-                Dim Result As WebsitesScreenshot.WebsitesScreenshot.Result = .CaptureWebpage(url)
-                If Result = WebsitesScreenshot.WebsitesScreenshot.Result.Captured Then
-                    .SaveImage(u.EndsWith(reviewPath, "\") & nextFileNumber.ToString() & ".png")
-                    pageNumber = 1
-                Else
-                    ' The WebsiteScreenshot failed. Handle error.
-                    writeMessage("Result not Captured: " & CInt(Result), LogLevel.Debug)
-                End If
-            End With
+                With screenshot
+                    Dim Result As WebsitesScreenshot.WebsitesScreenshot.Result = .CaptureWebpage(url)
+                    If Result = WebsitesScreenshot.WebsitesScreenshot.Result.Captured Then
+                        .SaveImage(u.EndsWith(reviewPath, "\") & nextFileNumber.ToString() & ".png")
+                        pageNumber = 1
+                    Else
+                        ' The WebsiteScreenshot failed. Handle error.
+                        writeMessage("Result not Captured: " & CInt(Result), LogLevel.Debug)
+                    End If
+                End With
             End Using
         Catch ex As Exception
             writeMessage("Error in convertWebsite: " & ex.Message, LogLevel.Debug)

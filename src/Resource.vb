@@ -494,7 +494,7 @@ Public Class Resource
             tempUploadName = actualPath + "_" + DORLEMEX.userKey.ToString + "_" + Now.Ticks.ToString + ".tmp"
             engine.tempUploadName = tempUploadName
             ' A resumed part starts from what the earlier parts stored in the file.
-            If startIndex > 0 And File.Exists(actualPath) Then File.Copy(actualPath, tempUploadName, True)
+            If startIndex > 0 AndAlso File.Exists(actualPath) Then File.Copy(actualPath, tempUploadName, True)
             actualPath = tempUploadName
         End If
 
