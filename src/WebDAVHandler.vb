@@ -65,55 +65,55 @@ Public Class WebDAVHandler
 
             Dim davEngine As New ObtaVia.WDEngine
 
-            Dim __isGet As Boolean = False
+            Dim isGet As Boolean = False
             davEngine.DORLEMEX = dorlemexInt
             Select Case httpMethod
                 Case "GET"
-                    Dim __getHandler As New GetHandler
-                    __getHandler.DORLEMEX = dorlemexInt
-                    __getHandler.engine = davEngine
-                    __getHandler.OriginalHandler = davEngine.RegisterMethodHandler("GET", __getHandler)
-                    __isGet = True
+                    Dim getHandler As New GetHandler
+                    getHandler.DORLEMEX = dorlemexInt
+                    getHandler.engine = davEngine
+                    getHandler.OriginalHandler = davEngine.RegisterMethodHandler("GET", getHandler)
+                    isGet = True
                 Case "PROPFIND"
-                    Dim __propfindHandler As New PropfindHandler
-                    __propfindHandler.DORLEMEX = dorlemexInt
-                    __propfindHandler.engine = davEngine
-                    __propfindHandler.OriginalHandler = davEngine.RegisterMethodHandler("PROPFIND", __propfindHandler)
-                    __isGet = True
+                    Dim propfindHandler As New PropfindHandler
+                    propfindHandler.DORLEMEX = dorlemexInt
+                    propfindHandler.engine = davEngine
+                    propfindHandler.OriginalHandler = davEngine.RegisterMethodHandler("PROPFIND", propfindHandler)
+                    isGet = True
                 Case "DELETE"
-                    Dim __deleteHandler As New DeleteHandler
-                    __deleteHandler.DORLEMEX = dorlemexInt
-                    __deleteHandler.engine = davEngine
-                    __deleteHandler.OriginalHandler = davEngine.RegisterMethodHandler("DELETE", __deleteHandler)
+                    Dim deleteHandler As New DeleteHandler
+                    deleteHandler.DORLEMEX = dorlemexInt
+                    deleteHandler.engine = davEngine
+                    deleteHandler.OriginalHandler = davEngine.RegisterMethodHandler("DELETE", deleteHandler)
                 Case "MOVE"
-                    Dim __moveHandler As New MoveHandler
-                    __moveHandler.DORLEMEX = dorlemexInt
-                    __moveHandler.engine = davEngine
-                    __moveHandler.OriginalHandler = davEngine.RegisterMethodHandler("MOVE", __moveHandler)
+                    Dim moveHandler As New MoveHandler
+                    moveHandler.DORLEMEX = dorlemexInt
+                    moveHandler.engine = davEngine
+                    moveHandler.OriginalHandler = davEngine.RegisterMethodHandler("MOVE", moveHandler)
                 Case "COPY"
-                    Dim __copyHandler As New CopyHandler
-                    __copyHandler.DORLEMEX = dorlemexInt
-                    __copyHandler.engine = davEngine
-                    __copyHandler.OriginalHandler = davEngine.RegisterMethodHandler("COPY", __copyHandler)
+                    Dim copyHandler As New CopyHandler
+                    copyHandler.DORLEMEX = dorlemexInt
+                    copyHandler.engine = davEngine
+                    copyHandler.OriginalHandler = davEngine.RegisterMethodHandler("COPY", copyHandler)
                 Case "POST", "PUT"
-                    Dim __uploadHandler As New PostHandler
-                    __uploadHandler.DORLEMEX = dorlemexInt
-                    __uploadHandler.engine = davEngine
-                    __uploadHandler.OriginalHandler = davEngine.RegisterMethodHandler(httpMethod, __uploadHandler)
+                    Dim uploadHandler As New PostHandler
+                    uploadHandler.DORLEMEX = dorlemexInt
+                    uploadHandler.engine = davEngine
+                    uploadHandler.OriginalHandler = davEngine.RegisterMethodHandler(httpMethod, uploadHandler)
                     dorlemexInt.actualContentLength = u.OverrideBlank(context.Request.QueryString("acl"), CLng(0), "")
                 Case "MKCOL"
-                    Dim __makeHandler As New MkcolHandler
-                    __makeHandler.DORLEMEX = dorlemexInt
-                    __makeHandler.engine = davEngine
-                    __makeHandler.OriginalHandler = davEngine.RegisterMethodHandler("MKCOL", __makeHandler)
+                    Dim makeHandler As New MkcolHandler
+                    makeHandler.DORLEMEX = dorlemexInt
+                    makeHandler.engine = davEngine
+                    makeHandler.OriginalHandler = davEngine.RegisterMethodHandler("MKCOL", makeHandler)
                 Case "PROPPATCH"
-                    Dim __proppatchHandler As New ProppatchHandler
-                    __proppatchHandler.DORLEMEX = dorlemexInt
-                    __proppatchHandler.engine = davEngine
-                    __proppatchHandler.OriginalHandler = davEngine.RegisterMethodHandler("PROPPATCH", __proppatchHandler)
+                    Dim proppatchHandler As New ProppatchHandler
+                    proppatchHandler.DORLEMEX = dorlemexInt
+                    proppatchHandler.engine = davEngine
+                    proppatchHandler.OriginalHandler = davEngine.RegisterMethodHandler("PROPPATCH", proppatchHandler)
             End Select
 
-            If Not __isGet Then
+            If Not isGet Then
                 dorlemexInt.logUser(logKey)
             End If
 
