@@ -207,7 +207,7 @@ Public Class DORLEMEXInterface
             ' With fewer than 2 fields, digest authentication is tried.
             Dim line As String = u.Decrypt(authHeader, True)
             Dim arr() As String = line.Split("|")
-            Dim serverStamp1 As Boolean = False
+            Dim serverStamp As Boolean = False
             If (arr.Length = 4 OrElse arr.Length = 5) Then
                 'validate authHeader
                 If u.OverrideBlank(request.Headers("DORLEMEXAuthentication")).Length > 0 Then
@@ -217,7 +217,7 @@ Public Class DORLEMEXInterface
                     ' than 15 minutes past the current UTC time. For example, a stamp 20
                     ' minutes ahead is refused and one 10 minutes ahead passes. This check
                     ' runs only for header tokens; query string and cookie tokens skip it and
-                    ' keep serverStamp1 False.
+                    ' keep serverStamp False.
                     Dim n As Date = Now
                     n = n.ToUniversalTime
                     n = n.AddMinutes(15)
@@ -228,7 +228,7 @@ Public Class DORLEMEXInterface
                     Else
                         ' Whether the stamp is a server stamp decides the last argument of
                         ' _sec.init below.
-                        serverStamp1 = AuthTicket.IsServerStamp(ts)
+                        serverStamp = AuthTicket.IsServerStamp(ts)
                     End If
                 End If
                 _userKey = u.OverrideBlank(arr(1), CLng(0), "")
@@ -241,7 +241,7 @@ Public Class DORLEMEXInterface
                     Return False
                 End If
 
-                _sec.init(_userKey, _companyKey, getProjectPath, serverStamp1)
+                _sec.init(_userKey, _companyKey, getProjectPath, serverStamp)
 
                 ' Only the 5-field form carries a bound path.
                 If (arr.Length >= 5) Then
@@ -277,7 +277,7 @@ Public Class DORLEMEXInterface
                         writeMessage("Not authenticated: ts > compare")
                         Return False
                     Else
-                        serverStamp1 = AuthTicket.IsServerStamp(ts)
+                        serverStamp = AuthTicket.IsServerStamp(ts)
                     End If
                 End If
                 _userKey = u.OverrideBlank(arr(0), CLng(0), "")
@@ -288,7 +288,7 @@ Public Class DORLEMEXInterface
                     Return False
                 End If
 
-                _sec.init(_userKey, _companyKey, getProjectPath, serverStamp1)
+                _sec.init(_userKey, _companyKey, getProjectPath, serverStamp)
 
                 ' Tickets of 4 or 5 fields are taken by the branch above, so a bound path is
                 ' read here only from tickets of 6 or more fields.
@@ -413,21 +413,21 @@ Public Class DORLEMEXInterface
         writeMessage("validatePathFromAuth: reqPath= " + reqPath)
         reqPath = Common.removeSubFolderPath(Me, reqPath, "/")
 
-        Dim authParts() As String = reqPath.Split("/")
+        Dim reqParts() As String = reqPath.Split("/")
         Dim ticketParts() As String = pathFromAuth.Split("/")
 
         Dim ticketIdx As Integer = 0
         Dim i As Integer
-        Dim unhexedAuth As String
+        Dim reqPart As String
 
         ' Example: the request parts are "~", "archive", "C1", "P1" and the ticket is
         ' "archive/C1/P1". The "~" is skipped, three parts match, and ticketIdx ends at 3, the
         ' ticket length, so the result is True. Adding "/x" fails when the fourth part finds
         ' no ticket part left. Stopping at "C1" leaves ticketIdx at 2, below 3, so the result
         ' is False.
-        For i = 0 To authParts.Length - 1
-            unhexedAuth = u.OverrideBlank(authParts(i))
-            If unhexedAuth = "~" Then Continue For
+        For i = 0 To reqParts.Length - 1
+            reqPart = u.OverrideBlank(reqParts(i))
+            If reqPart = "~" Then Continue For
 
             'we've run out of ticket parts but request path has more parts (children) - fail
             If ticketIdx >= ticketParts.Length Then
@@ -436,7 +436,7 @@ Public Class DORLEMEXInterface
 
             ' Parts match case-insensitively, either as they are or with "+" read as a space.
             ' Empty parts are not skipped, so a trailing "/" must also appear in the ticket.
-            If unhexedAuth.ToLower <> u.OverrideBlank(ticketParts(ticketIdx)).ToLower AndAlso unhexedAuth.Replace("+", " ").ToLower() <> u.OverrideBlank(ticketParts(ticketIdx)).ToLower Then
+            If reqPart.ToLower <> u.OverrideBlank(ticketParts(ticketIdx)).ToLower AndAlso reqPart.Replace("+", " ").ToLower() <> u.OverrideBlank(ticketParts(ticketIdx)).ToLower Then
                 Return False
             End If
 
@@ -709,8 +709,8 @@ Public Class DORLEMEXInterface
                     ' an update. A failed update only logs and returns.
                     If rVersion <> Common.serverVersion Then
                         writeMessage("About to check for update from server")
-                        Dim x As New Update
-                        If Not x.getUpdate Then
+                        Dim updater As New Update
+                        If Not updater.getUpdate Then
                             writeMessage("An error occurred during the update")
                             Exit Sub
                         End If
