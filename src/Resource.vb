@@ -292,9 +292,9 @@ Public Class Resource
 
             If startIndex = 0 Then
                 ' this is (presumably) a new file checkin. Check for Security to update the file
-                Dim _hierarchyList As Hashtable = engine.hierarchyList
-                If _hierarchyList.Contains(fullPath) Then
-                    Dim hli As HierarchyListItem = _hierarchyList.Item(fullPath)
+                Dim hierarchyList As Hashtable = engine.hierarchyList
+                If hierarchyList.Contains(fullPath) Then
+                    Dim hli As HierarchyListItem = hierarchyList.Item(fullPath)
                     If hli Is Nothing OrElse hli.type <> "file" OrElse hli.exists = False Then
 
                     Else
@@ -348,10 +348,10 @@ Public Class Resource
 
                         Try
                             writeMessage("Creating FileInfo object for " + actualFilePath, LogLevel.Debug)
-                            Dim _fi = New FileInfo(actualFilePath)
+                            Dim fileInfo = New FileInfo(actualFilePath)
 
                             ' replace the fileInfo in the engine:
-                            engine.uploadedFile = _fi
+                            engine.uploadedFile = fileInfo
 
 
                         Catch ex As Exception
@@ -475,9 +475,9 @@ Public Class Resource
     ''' </summary>
     Public ReadOnly Property UploadProgress As IResumableUpload() Implements IUploadProgress.UploadProgress
         Get
-            Dim _uploads As New List(Of IResumableUpload)
-            _uploads.Add(CType(Me, IResumableUpload))
-            Return _uploads.ToArray
+            Dim uploads As New List(Of IResumableUpload)
+            uploads.Add(Me)
+            Return uploads.ToArray
         End Get
     End Property
     Public Function WriteContent(content As Stream, contentType As String, totalLength As Long, startIndex As Long) As Long
@@ -498,13 +498,13 @@ Public Class Resource
             actualPath = tempUploadName
         End If
 
-        Dim _fi As New FileInfo(actualPath)
-        Dim _ext As String = fileSystemInfo.Extension
+        Dim fileInfo As New FileInfo(actualPath)
+        Dim extension As String = fileSystemInfo.Extension
         If restrictedList.Length > 0 Then
             Dim ar() As String = Split(restrictedList, "|")
             Dim s As String
             For Each s In ar
-                If s = _ext Then
+                If s = extension Then
                     engine.uploadError = True
                     Return 0
                 End If
@@ -512,13 +512,13 @@ Public Class Resource
         End If
 
         ' Replace the uploadedFile object in the engine with the new path, in case the tempUploadName has switched. 
-        engine.uploadedFile = _fi
+        engine.uploadedFile = fileInfo
 
 
         RewriteStream(actualPath, "TotalContentLength", If(totalLength >= 0, totalLength.ToString, Nothing))
         ' Open the file on server for writing while allowing others to read it.
         ' Supposed to help resolve locking issues with some servers, and prevent permission denied errors at the end of upload...
-        Using fs As FileStream = _fi.Open(FileMode.OpenOrCreate, FileAccess.Write, FileShare.Read)
+        Using fs As FileStream = fileInfo.Open(FileMode.OpenOrCreate, FileAccess.Write, FileShare.Read)
 
 
             If fs.Length < startIndex Then
