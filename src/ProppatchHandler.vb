@@ -29,10 +29,10 @@ Public Class ProppatchHandler
                 Dim propertyUpdateNode As XmlNode = propertyUpdateDoc.SelectSingleNode("d:propertyupdate", xmlNamespaceManager)
                 Dim setNode As XmlNode = propertyUpdateNode.SelectSingleNode("d:set", xmlNamespaceManager)
                 Dim propertyNode As XmlNode = setNode.SelectSingleNode("d:prop", xmlNamespaceManager)
-                For Each property_ As XmlNode In propertyNode.ChildNodes
-                    Select Case property_.Name
+                For Each prop As XmlNode In propertyNode.ChildNodes
+                    Select Case prop.Name
                         Case "ClearDeliverable"
-                            Dim byteString As String = property_.InnerText
+                            Dim byteString As String = prop.InnerText
                             If u.OverrideBlank(byteString).Length > 0 Then
                                 Dim arrString() As String = u.Decrypt(byteString, True).Split("|"c)
                                 If arrString.Length = 2 Then
@@ -56,10 +56,10 @@ Public Class ProppatchHandler
                         Case "Deliverable"
                             writeMessage("Processing Deliverable", LogLevel.Debug)
                             Dim rtnString As String = ""
-                            Dim byteString As String = property_.InnerText
+                            Dim byteString As String = prop.InnerText
                             If u.OverrideBlank(byteString).Length > 0 Then
                                 Dim deliverableString As String = u.Decrypt(byteString, True)
-                                Dim arrString() As String = u.Decrypt(byteString, True).Split("|"c)
+                                Dim arrString() As String = deliverableString.Split("|"c)
                                 Dim reviewType As String = "X"
                                 If arrString.Length >= 2 Then
                                     Dim recordID As Long = u.OverrideBlank(arrString(0), 0L, "")
@@ -156,14 +156,14 @@ Public Class ProppatchHandler
                             End If
 
                         Case "Attachments"
-                            Dim byteString As String = property_.InnerText
+                            Dim byteString As String = prop.InnerText
                             If u.OverrideBlank(byteString).Length > 0 Then
                                 Dim arrString() As String = u.Decrypt(byteString, True).Split("|"c)
                                 If arrString.Length >= 2 Then
                                     Dim libraryRecordName As String = u.OverrideBlank(arrString(0))
                                     Dim libraryRecordID As Long = u.OverrideBlank(arrString(1), 0L, "")
                                     Dim attachmentPath As String = u.EndsWith(attachmentFilePath(DORLEMEX.companyKey), "\") & "attachments"
-                                    Dim fileItemName As String = CType(IIf(libraryRecordName.Length = 0, "", libraryRecordName & "_" & libraryRecordID.ToString()), String)
+                                    Dim fileItemName As String = IIf(libraryRecordName.Length = 0, "", libraryRecordName & "_" & libraryRecordID.ToString())
                                     Dim attachmentFilePaths() As String = Directory.GetDirectories(attachmentPath, fileItemName & "*")
                                     Dim rtnString As String = ""
 
@@ -201,7 +201,7 @@ Public Class ProppatchHandler
                             response.OutputStream.Write(u.ByteString("TotalSize=" & rtnString & ":"), 0, rtnString.Length + 11)
 
                         Case "Search"
-                            Dim byteString As String = property_.InnerText
+                            Dim byteString As String = prop.InnerText
                             If u.OverrideBlank(byteString).Length > 0 Then
                                 Dim arrString() As String = u.Decrypt(byteString, True).Split("~"c)
                                 If arrString.Length >= 2 Then
