@@ -281,8 +281,8 @@ Public Module Common
                 Dim defaultPath As String = DAVFilePath(DORLEMEX).ToLower
                 ' A path under the DAV root has the root taken off first and put back afterwards,
                 ' so only the relative part is split.
-                Dim addbackDave As Boolean = p.ToLower.StartsWith(defaultPath)
-                If addbackDave Then
+                Dim addBackDavPath As Boolean = p.ToLower.StartsWith(defaultPath)
+                If addBackDavPath Then
                     If p.Length > defaultPath.Length Then
                         p = p.Substring(defaultPath.Length)
                     Else
@@ -306,7 +306,7 @@ Public Module Common
                 Next
                 newParts = items.ToArray(GetType(String))
                 p = Join(newParts, delimiter)
-                If addbackDave Then
+                If addBackDavPath Then
                     p = U.EndsWith(defaultPath, IO.Path.DirectorySeparatorChar) & p
                 End If
                 Return U.OverrideBlank(p)

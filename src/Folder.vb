@@ -47,7 +47,7 @@ Public Class Folder
                     ' the company.
                     If isMainProjectFolder And Not Common.isOpenCompany(DORLEMEX.companyKey) Then
                         'we don't want to display any other folders under the main project folder except active and archive
-                        If (fsi.Name.ToLower = Common.ACTIVE_FOLDER.ToLower Or fsi.Name.ToLower = "archive".ToLower) Then
+                        If (fsi.Name.ToLower = Common.ACTIVE_FOLDER.ToLower Or fsi.Name.ToLower = Common.ARCHIVE_FOLDER) Then
                             resultList.Add(New Folder(fsi, engine))
                         End If
                     Else
@@ -136,7 +136,7 @@ Public Class Folder
 
         End If
         ' An existing subdirectory is not an error here, so callers get Created for it too.
-        Dim di As IO.DirectoryInfo = d.CreateSubdirectory(name)
+        d.CreateSubdirectory(name)
 
 
 
@@ -286,10 +286,10 @@ Public Class Folder
         'if we created a new folder, need to move its hierarchy
         If copyResult.IsSuccess Then
             di = TryCast(fileSystemInfo, IO.DirectoryInfo)
-            Dim to_di As New IO.DirectoryInfo(destFileName)
+            Dim destDirectory As New IO.DirectoryInfo(destFileName)
             ' The records are copied first: moving the source deletes it, and its records with it.
             updateSecurityPath(GetFullPath(), destFileName, True)
-            result.AddResponses(MoveFoldersStructure(di, to_di))
+            result.AddResponses(MoveFoldersStructure(di, destDirectory))
         End If
 
         ' Entries exist only for failures.

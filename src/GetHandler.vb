@@ -44,7 +44,7 @@ Public Class GetHandler
                         gb.UnlockBundle("YOUR_CHILKAT_UNLOCK_CODE")
                         zip.TempDir = tempPath
                         'for each call create new temp folder
-                        Dim newTempPath = u.EndsWith(tempPath, "\") & u.cGUID(System.Guid.NewGuid).ToString
+                        Dim newTempPath = u.EndsWith(tempPath, "\") & System.Guid.NewGuid.ToString
 
                         'create new temp folder for each call
                         If Directory.Exists(newTempPath) = False Then Directory.CreateDirectory(newTempPath)
@@ -156,8 +156,8 @@ Public Class GetHandler
         Try
             Dim tempPath = u.GetAppSetting("DAVTempPath")
             'get temp folders
-            Dim pathes() As String = Directory.GetDirectories(tempPath)
-            For Each path As String In pathes
+            Dim folderPaths() As String = Directory.GetDirectories(tempPath)
+            For Each path As String In folderPaths
                 Dim dtFolder As Date = Directory.GetCreationTime(path)
                 If DateDiff(DateInterval.Minute, dtFolder, Now) > 30 Then
                     Directory.Delete(path, True)
